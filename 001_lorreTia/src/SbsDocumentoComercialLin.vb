@@ -268,6 +268,7 @@ Public Class SbsDocumentoComercialLin
         Nova
         Removida
         Outro
+        Gravada
     End Enum
 
 End Class

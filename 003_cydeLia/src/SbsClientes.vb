@@ -1140,7 +1140,7 @@ Public Class SbsClientes
                         ultUsado = 1
                     End If
                     Dim NumeroFinal = String.Empty
-                    Dim tbl1 As DataTable = SbsHlpDb.ClientesUltimoCodigoUsadoNorledexWeb(gl_Settings.DefaultCliente)
+                    Dim tbl1 As DataTable = SbsHlpDb.ClientesUltimoCodigoUsadoGriloWeb(gl_Settings.DefaultCliente)
                     If tbl1.Rows.Count > 0 Then
                         Dim _RecLine As DataRow = tbl1.Rows(0)
                         NumeroFinal = SbsHlpDb.NotNull(_RecLine("ULTCODIGO"), "")

@@ -162,12 +162,12 @@ Public Class SbsHlpDb
 
 
 #Region "CLIENTES"
-    Public Shared Function ClientesGenericQuery(where As String, order As String, NumElementos As Int32, Optional atr As Atributos = Atributos.TodosAtributos) As DataTable
+    Public Shared Function ClientesGenericQuery(iSearchString As String, Optional iOrderBy As String = "", Optional iMaxElem As Int32 = 0, Optional iAttachAtributos As Atributos = Atributos.TodosAtributos) As DataTable
         Dim ret As New DataTable, queryString As String = String.Empty
-        If NumElementos <= 0 Then
+        If iMaxElem <= 0 Then
             queryString += "SELECT	  " & vbCrLf
         Else
-            queryString += "SELECT	TOP(" & NumElementos & ") " & vbCrLf
+            queryString += "SELECT	TOP(" & iMaxElem & ") " & vbCrLf
         End If
         queryString += "                C.[CODIGO]   " & vbCrLf
         queryString += "               ,C.[NUMERO]   " & vbCrLf
@@ -212,8 +212,8 @@ Public Class SbsHlpDb
         queryString += "         			ON C.CDPOSTAL=T.COD    " & vbCrLf
         queryString += "         		LEFT OUTER JOIN CLCLIE AS L    " & vbCrLf
         queryString += "         			ON C.CODIGO=L.CODIGO    " & vbCrLf
-        queryString = queryString & IIf(where = "", "", "WHERE " + where) & vbCrLf
-        queryString = queryString & IIf(order = "", "", "ORDER BY " + order) & vbCrLf
+        queryString = queryString & IIf(iSearchString = "", "", "WHERE " + iSearchString) & vbCrLf
+        queryString = queryString & IIf(iOrderBy = "", "", "ORDER BY " + iOrderBy) & vbCrLf
         Try
             Using c As New Data.SqlClient.SqlConnection(DbSysBuildConnectionString())
                 c.Open()
@@ -1119,7 +1119,7 @@ Public Class SbsHlpDb
         Dim dtParamEmp As New DataTable, regIVANC As String = String.Empty
         dtParamEmp = ParametrosEmpresaGet()
         If dtParamEmp.Rows.Count > 0 Then
-            Dim dr As DataRow = dtParamEmp(0)
+            Dim dr As DataRow = dtParamEmp.Rows(0)
             regIVANC = NotNull(dr("REGIVANC"), "")
         End If
         If NumElementos <= 0 Then

@@ -25,7 +25,7 @@ Public Module StandIn
     Public Function Connection() As String
         If mServer Is Nothing Then
             Directory.SetCurrentDirectory(Root)
-            For Each folder As String In {"run/erp/log", "run/pdf"}
+            For Each folder As String In {"run/erp", "run/pdf", "run/mapas"}
                 Directory.CreateDirectory(folder)
             Next
             Dim port As String = ConfigurationManager.AppSettings("BDServer").Split(","c)(1)

@@ -58,7 +58,7 @@ CREATE TABLE ECOEXCEP (
 
 CREATE TABLE RGIVA (CODIGO nvarchar(3) NOT NULL PRIMARY KEY, DESCR nvarchar(50), TX1 float DEFAULT 0, TX2 float DEFAULT 0, TX3 float DEFAULT 0, TX4 float DEFAULT 0) WITHOUT ROWID;
 CREATE TABLE PARAMAPL (REGIVANC nvarchar(3), MOEDA nvarchar(3));
-CREATE TABLE TPDOC (CODIGO nvarchar(10) NOT NULL PRIMARY KEY, DESCR nvarchar(50), ENTIDADE int) WITHOUT ROWID;
+CREATE TABLE TPDOC (CODIGO nvarchar(10) NOT NULL PRIMARY KEY, DESCR nvarchar(50), ENTIDADE int, CERTIFICADO smallint DEFAULT 0) WITHOUT ROWID;
 CREATE TABLE CARTEIRA (CODIGO int NOT NULL PRIMARY KEY, DESCRI nvarchar(50));
 CREATE TABLE ZONAGEO (ZONA nvarchar(10) NOT NULL PRIMARY KEY, DESCR nvarchar(50)) WITHOUT ROWID;
 CREATE TABLE VENDEDOR (CODIGO nvarchar(10) NOT NULL PRIMARY KEY, NOME nvarchar(100)) WITHOUT ROWID;
@@ -135,7 +135,7 @@ CREATE TRIGGER FAMILIA_DBTS_U AFTER UPDATE ON FAMILIA BEGIN UPDATE stub_dbts SET
 -- What the ERP always holds.
 INSERT INTO PARAMAPL VALUES ('1', 'EUR');
 INSERT INTO RGIVA VALUES ('1', 'Continente', 6, 13, 23, 0);
-INSERT INTO TPDOC VALUES ('ENC', 'Encomenda de cliente', 2), ('FT', 'Factura', 2), ('NC', 'Nota de crédito', 2), ('ECF', 'Encomenda a fornecedor', 1), ('VFA', 'Factura de fornecedor', 1);
+INSERT INTO TPDOC VALUES ('ENC', 'Encomenda de cliente', 2, 0), ('FT', 'Factura', 2, -1), ('NC', 'Nota de crédito', 2, -1), ('ECF', 'Encomenda a fornecedor', 1, 0), ('VFA', 'Factura de fornecedor', 1, 0);
 INSERT INTO CARTEIRA VALUES (1, 'Conta corrente'), (2, 'Letras'), (3, 'Cheques pré-datados'), (4, 'Adiantamentos'), (5, 'Cobrança duvidosa');
 INSERT INTO ZONAGEO VALUES ('1', 'Continente');
 INSERT INTO PAISES VALUES ('PT', 'Portugal');

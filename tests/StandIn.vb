@@ -46,6 +46,7 @@ Public Module StandIn
     ''' <summary>Runs a statement on the stand-in's database with @p0, @p1... as parameters.</summary>
     Public Function Sql(statement As String, ParamArray values() As Object) As DataTable
         Dim dt As New DataTable
+        Connection()
         Using cn As New SqlConnection(String.Format("data source={0};initial catalog={1};user id=sa;password=x", ConfigurationManager.AppSettings("BDServer"), ConfigurationManager.AppSettings("BDBaseDados"))), cmd As New SqlCommand(statement, cn)
             For i As Integer = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))

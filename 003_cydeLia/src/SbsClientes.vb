@@ -982,7 +982,9 @@ Public Class SbsClientes
                 If cliGet.Type = EnumResultType.RetCode_OK Then
                     cliGet.UserId = UserId
                     cliGet.PassWord = Password
-
+                    SbsHlpDb.ClientesAutenticacaoUpdate(cliGet.Codigo, cliGet.UserId, cliGet.PassWord)
+                Else
+                    result = cliGet
                 End If
             End If
             gl_Log.WriteEntry("ClienteAutenticacaoUpdate 1 " & SbsHlpDb.DataClassToString(GetType(SbsCliente), result),

@@ -311,6 +311,18 @@ Public Class SbsHlpDb
         End Try
         Return ret
     End Function
+    Public Shared Sub ClientesAutenticacaoUpdate(Codigo As String, UserId As String, Password As String)
+        Dim queryString As String = "UPDATE [CLIENTES] SET [IntranetUsername]=@userid, [IntranetPassword]=@password WHERE [CODIGO]=@codigo" & vbCrLf
+        Using c As New Data.SqlClient.SqlConnection(DbSysBuildConnectionString())
+            Using cmd As New Data.SqlClient.SqlCommand(queryString, c)
+                cmd.Parameters.AddWithValue("@userid", If(UserId, ""))
+                cmd.Parameters.AddWithValue("@password", If(Password, ""))
+                cmd.Parameters.AddWithValue("@codigo", If(Codigo, ""))
+                c.Open()
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
     Public Shared Function ClientesUltimoAlterado() As DataTable
         Dim ret As New DataTable, queryString As String = String.Empty
         queryString += "SELECT MAX(dbts) AS DBTS FROM [CLIENTES] " & vbCrLf

@@ -591,11 +591,11 @@ Public Class SbsArtigos
         Try
 
             '1. Primeiro codigo da familia e o nivel de preco do cliente
-            Dim dtClientesLight As DataTable = SbsHlpDb.ClientesGenericQueryLight("C.[CustomerID]='" & SqlTexto(Cliente) & "' ", "")  'nivel de preco e familia
+            Dim dtClientesLight As DataTable = SbsHlpDb.ClientesGenericQueryLight("C.[CODIGO]='" & SqlTexto(Cliente) & "' ", "")  'nivel de preco e familia
             If dtClientesLight.Rows.Count > 0 Then
                 lRow = dtClientesLight.Rows(0)
-                lNivelCliente = SbsHlpDb.NotNull(lRow("CustomerLevel"), 0)
-                lLinhaPrecos = SbsHlpDb.NotNull(lRow("PriceLineID"), 0)
+                lNivelCliente = SbsHlpDb.NotNull(lRow("GRUPO"), 0)
+                lLinhaPrecos = SbsHlpDb.NotNull(lRow("LINPRECO"), 0)
             End If
 
             Dim dtArtLight As DataTable = SbsHlpDb.ArtigosGenericQueryLight("A.CODIGO='" & SqlTexto(Artigo) & "'", "")  'nivel de preco e familia

@@ -2040,7 +2040,7 @@ imprime_fim:
 
     ''' <summary>
     ''' Looks up the customer by CODIGO first, then by NCONTRIB. An empty value or no match
-    ''' returns Erro; a match returns Sucesso with the value in Message.
+    ''' returns Erro; a match returns Sucesso with the customer's code in Message.
     ''' </summary>
     Private Function ClienteExiste(ByVal CodOuNif As String) As SbsResult
         Dim Res As New SbsResult
@@ -2064,7 +2064,7 @@ imprime_fim:
                     DtTmpCab = SbsHlpDb.ClientesGenericQueryLight("C.[NCONTRIB]='" & Replace(CodOuNif, "'", "''") & "' ", "")
                     If DtTmpCab.Rows.Count > 0 Then
                         'Cliente já existe. Devolve o codigo.
-                        Res.Message = CodOuNif
+                        Res.Message = DtTmpCab.Rows(0)("CODIGO")
                     Else
                         Res.Type = EnumResultType.Erro
                         Res.Message = "Cliente não existe"

@@ -143,6 +143,31 @@ Public Class SbsLogger
 
     Public Function ReadEntryById(Id As Long) As lorreTia.LogEntry
         Dim outEntry As lorreTia.LogEntry = Nothing
+        Dim dTable As New DataTable
+        Dim sSql As String = "SELECT [Id], [DataCriacao], [Tipo], [Mensagem], [Identificador], [Origem], [Utilizador] FROM velvovo_SysLog WHERE [Id]=@Id "
+
+        ' Nothing when no entry has that Id, or when the query fails.
+        Try
+            Using cn As New SqlClient.SqlConnection(mConnstr)
+                cn.Open()
+                Using adapt As New SqlClient.SqlDataAdapter(sSql, cn)
+                    adapt.SelectCommand.Parameters.AddWithValue("@Id", Id)
+                    adapt.Fill(dTable)
+                End Using
+            End Using
+            If dTable.Rows.Count > 0 Then
+                outEntry = New lorreTia.LogEntry
+                outEntry.Id = dTable.Rows(0)("Id")
+                outEntry.DataCriacao = dTable.Rows(0)("DataCriacao")
+                outEntry.Tipo = dTable.Rows(0)("Tipo")
+                outEntry.Message = dTable.Rows(0)("Mensagem")
+                outEntry.Identificador = dTable.Rows(0)("Identificador")
+                outEntry.Origem = dTable.Rows(0)("Origem")
+                outEntry.Utilizador = dTable.Rows(0)("Utilizador")
+            End If
+        Catch ex As Exception
+
+        End Try
 
         Return outEntry
     End Function

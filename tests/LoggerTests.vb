@@ -30,10 +30,21 @@ Public Class LoggerTests
         Assert.Equal(2, log.ReadEntrysByDate(Date.Today, "LoggerTests", 7, 0).Rows.Count)
         Assert.Equal(0, log.ReadEntrysByDate(Date.Today.AddDays(1), "LoggerTests", 7, 0).Rows.Count)
 
+        Assert.True(log.MoveTopEntrysToHist(1))
+        Assert.Equal(before + 1, log.NumEntrys())
+        Assert.Equal(1, StandIn.Sql("SELECT Id FROM velvovo_SysLogHist WHERE Id = @p0", last.Id - 1).Rows.Count)
+
+        ' A new logger moves entries older than 30 days to the archive and purges archived ones older than 90.
+        StandIn.Sql("INSERT INTO velvovo_SysLog (DataCriacao, Tipo, Mensagem, Identificador, Origem) VALUES (@p0, 4, 'antiga', 8, 'LoggerTests')", Date.Now.AddDays(-40))
+        StandIn.Sql("INSERT INTO velvovo_SysLogHist (Id, DataCriacao, Tipo, Mensagem, Identificador, Origem) VALUES (-5, @p0, 4, 'muito antiga', 8, 'LoggerTests')", Date.Now.AddDays(-100))
+        log = NewLogger("LoggerTests")
+        Assert.Equal(-1L, log.ReadEntryLast("LoggerTests", 8).Id)
+        Assert.Equal({"antiga"}, StandIn.Sql("SELECT Mensagem FROM velvovo_SysLogHist WHERE Identificador = 8").Rows.Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
+
         Assert.Equal(lorreTia.EnumResultType.success, log.MoveAllEntrysToHist().Type)
         Assert.Equal(0, log.NumEntrys())
         Assert.Equal(-1L, log.ReadEntryLast("LoggerTests", 7).Id)
-        Assert.Equal(2, StandIn.Sql("SELECT Id FROM velvovo_SysLogHist WHERE Origem = @p0", "LoggerTests").Rows.Count)
+        Assert.Equal(3, StandIn.Sql("SELECT Id FROM velvovo_SysLogHist WHERE Origem = @p0", "LoggerTests").Rows.Count)
     End Sub
 
     <Fact>

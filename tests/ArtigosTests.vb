@@ -14,10 +14,15 @@ Public Class ArtigosTests
         StandIn.Sql("INSERT INTO ARTIGOS (CODIGO, NOME, PVPSIVA, PVPCIVA" & colunas & ") VALUES (@p0, @p1, 10, 12.3" & valores & ")", codigo, nome)
     End Sub
 
+    ''' <summary>The article that ArtPortes names, once.</summary>
+    Friend Shared Sub NovoPortes()
+        StandIn.Sql("INSERT INTO ARTIGOS (CODIGO, NOME, ARTOUDES, IVA, PVPSIVA) SELECT 'PORTES', 'Portes de envio', -1, 3, 4 WHERE NOT EXISTS (SELECT 1 FROM ARTIGOS WHERE CODIGO = 'PORTES')")
+    End Sub
+
     <Fact>
     Public Sub AnArticleIsLookedUpByCodeAndTheCarriageArticleBySetting()
         NovoArtigo("LKA1", "Parafuso", ", IVA, FAMILIA", ", 3, '10'")
-        StandIn.Sql("INSERT INTO ARTIGOS (CODIGO, NOME, ARTOUDES) SELECT 'PORTES', 'Portes de envio', -1 WHERE NOT EXISTS (SELECT 1 FROM ARTIGOS WHERE CODIGO = 'PORTES')")
+        NovoPortes()
         Using p As ParkingApi = Api(), a As New SbsArtigos
             Dim art As SbsArtigo = p.ArtigoGet("LKA1")
             Assert.Equal(EnumResultType.success, art.Type)

@@ -13,7 +13,7 @@ Public Class DocumentosTests
         If dados.Rows.Count = 0 Then
             ClientesTests.NovoCliente("DC01", "Documentos Lda", "509000001")
             ArtigosTests.NovoArtigo("DA01", "Lapis", ", IVA", ", 3")
-            StandIn.Sql("INSERT INTO ARTIGOS (CODIGO, NOME, ARTOUDES, IVA, PVPSIVA) SELECT 'PORTES', 'Portes de envio', -1, 3, 4 WHERE NOT EXISTS (SELECT 1 FROM ARTIGOS WHERE CODIGO = 'PORTES')")
+            ArtigosTests.NovoPortes()
         End If
         Return New ParkingApi
     End Function

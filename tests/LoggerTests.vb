@@ -30,9 +30,10 @@ Public Class LoggerTests
         Assert.Equal(2, log.ReadEntrysByDate(Date.Today, "LoggerTests", 7, 0).Rows.Count)
         Assert.Equal(0, log.ReadEntrysByDate(Date.Today.AddDays(1), "LoggerTests", 7, 0).Rows.Count)
 
+        Dim oldest As Object = StandIn.Sql("SELECT MIN(Id) FROM velvovo_SysLog").Rows(0)(0)
         Assert.True(log.MoveTopEntrysToHist(1))
         Assert.Equal(before + 1, log.NumEntrys())
-        Assert.Equal(1, StandIn.Sql("SELECT Id FROM velvovo_SysLogHist WHERE Id = @p0", last.Id - 1).Rows.Count)
+        Assert.Equal(1, StandIn.Sql("SELECT Id FROM velvovo_SysLogHist WHERE Id = @p0", oldest).Rows.Count)
 
         ' A new logger moves entries older than 30 days to the archive and purges archived ones older than 90.
         StandIn.Sql("INSERT INTO velvovo_SysLog (DataCriacao, Tipo, Mensagem, Identificador, Origem) VALUES (@p0, 4, 'antiga', 8, 'LoggerTests')", Date.Now.AddDays(-40))

@@ -339,7 +339,7 @@ Public Class Database
             ElseIf t.Kind = TokenKind.Word AndAlso Not t.Is("TOP") AndAlso IsSymbol(tokens, nx, "(") Then
                 Dim close As Integer = Closing(tokens, nx)
                 Dim args As List(Of String) = Arguments(tokens, nx, close).Select(Function(a) Join(RewriteExpressions(a))).ToList
-                outp.Add(New Token(TokenKind.Raw, CallOf(t.Text, args, tokens.GetRange(nx, close - nx + 1))))
+                outp.Add(New Token(TokenKind.Raw, CallOf(t.Text, args)))
                 i = close + 1 : Continue While
             ElseIf IsSymbol(tokens, i, "(") Then
                 Dim close As Integer = Closing(tokens, i)
@@ -355,7 +355,7 @@ Public Class Database
     End Function
 
     ''' <summary>A function call with its rewritten arguments.</summary>
-    Private Function CallOf(name As String, args As List(Of String), original As List(Of Token)) As String
+    Private Function CallOf(name As String, args As List(Of String)) As String
         Select Case name.ToUpperInvariant
             Case "LEFT" : Return "substr(" & args(0) & ", 1, " & args(1) & ")"
             Case "RIGHT" : Return "substr(" & args(0) & ", -(" & args(1) & "))"

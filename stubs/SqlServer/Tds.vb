@@ -59,8 +59,6 @@ Public Class TdsSession
                         Send(Reply(mDb.Execute(Encoding.Unicode.GetString(body, skip, body.Length - skip), New Dictionary(Of String, Object))))
                     Case &H3
                         Send(Reply(Rpc(body)))
-                    Case &H6
-                        Send(Done(&H20, 0, 0))
                     Case Else
                         Send(Reply({New StatementResult With {.ErrorMessage = "Request type " & type & " is not supported."}}.ToList))
                 End Select

@@ -43,7 +43,7 @@ Public Class Clientes
 
     ''' <summary>Loads the customer with that code; 0 when it exists.</summary>
     Public Function Ler(codigo As String) As Integer
-        Return Executa(Sub()
+        Return Sessao.Executa(mMensagem, Sub()
                            Dim dt As DataTable = Sessao.Query("SELECT * FROM CLIENTES WHERE CODIGO = @p0", codigo)
                            If dt.Rows.Count = 0 Then Throw New InvalidOperationException("O cliente " & codigo & " não existe.")
                            mLido = dt.Rows(0)
@@ -52,8 +52,7 @@ Public Class Clientes
     End Function
 
     Public Function Validar() As Integer
-        Return Executa(Sub()
-                           Sessao.Ligacao()
+        Return Sessao.Executa(mMensagem, Sub()
                            If String.IsNullOrWhiteSpace(If(Codigo, "").ToString) Then Throw New InvalidOperationException("O código do cliente é obrigatório.")
                            If String.IsNullOrWhiteSpace(If(Nome, "").ToString) Then Throw New InvalidOperationException("O nome do cliente é obrigatório.")
                        End Sub)
@@ -61,7 +60,7 @@ Public Class Clientes
 
     ''' <summary>A new customer from the properties set, the rest from the customer Ler loaded, with the next NUMERO.</summary>
     Public Function Inserir() As Integer
-        Return Executa(Sub()
+        Return Sessao.Executa(mMensagem, Sub()
                            If Sessao.Query("SELECT CODIGO FROM CLIENTES WHERE CODIGO = @p0", Codigo).Rows.Count > 0 Then Throw New InvalidOperationException("O cliente " & Codigo & " já existe.")
                            Numero = CInt(Sessao.Query("SELECT COALESCE(MAX(NUMERO), 0) + 1 FROM CLIENTES").Rows(0)(0))
                            Dim extra As New List(Of Object)
@@ -77,7 +76,7 @@ Public Class Clientes
 
     ''' <summary>Writes the properties to the customer Ler loaded.</summary>
     Public Function Alterar() As Integer
-        Return Executa(Sub()
+        Return Sessao.Executa(mMensagem, Sub()
                            If mLido Is Nothing Then Throw New InvalidOperationException("Não há cliente lido para alterar.")
                            Dim sets As New List(Of String)
                            Dim values As New List(Of Object)
@@ -88,18 +87,6 @@ Public Class Clientes
                            values.Add(mLido("CODIGO"))
                            Sessao.Query("UPDATE CLIENTES SET " & String.Join(", ", sets) & " WHERE CODIGO = @p" & (values.Count - 1), values.ToArray)
                        End Sub)
-    End Function
-
-    ''' <summary>Runs a call: 0 when it ends well, 1 with its message in UltimaMensagem otherwise.</summary>
-    Friend Function Executa(acao As Action) As Integer
-        Try
-            acao()
-            mMensagem = ""
-            Return 0
-        Catch ex As Exception
-            mMensagem = ex.Message
-            Return 1
-        End Try
     End Function
 
 End Class

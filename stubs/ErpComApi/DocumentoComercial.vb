@@ -157,7 +157,7 @@ Public Class DocumentoComercial
 
     ''' <summary>Loads a document and its lines; 0 when it exists.</summary>
     Public Function Ler(tipo As String, numero As Integer, serie As String, ano As Integer) As Integer
-        Return Executa(Sub()
+        Return Sessao.Executa(mMensagem, Sub()
                            Dim cab As DataTable = Sessao.Query("SELECT * FROM DOCGCCAB WHERE TPDOC = @p0 AND SERIE = @p1 AND NNUMDOC = @p2 AND ANO = @p3", tipo, serie, numero, ano)
                            If cab.Rows.Count = 0 Then Throw New InvalidOperationException(String.Format("O documento {0} {1}/{2}/{3} não existe.", tipo, serie, numero, ano))
                            Sessao.Carregar(Me.Cab, cab.Rows(0), MapaCab)
@@ -181,7 +181,7 @@ Public Class DocumentoComercial
 
     ''' <summary>Fills a line's description, price and VAT rate from its article.</summary>
     Public Function SugereValoresLin(lin As DocumentosGcLin, ParamArray opcoes() As Boolean) As Integer
-        Return Executa(Sub()
+        Return Sessao.Executa(mMensagem, Sub()
                            If lin.Artigo = "" Then Return
                            Dim art As DataTable = Sessao.Query("SELECT * FROM ARTIGOS WHERE CODIGO = @p0", lin.Artigo)
                            If art.Rows.Count = 0 Then Throw New InvalidOperationException("O artigo " & lin.Artigo & " não existe.")
@@ -215,7 +215,7 @@ Public Class DocumentoComercial
 
     ''' <summary>Numbers the document in its type, series and year, computes its totals and writes it.</summary>
     Public Function Inserir() As Integer
-        Return Executa(Sub()
+        Return Sessao.Executa(mMensagem, Sub()
                            Dim tipo As DataTable = Sessao.Query("SELECT ENTIDADE FROM TPDOC WHERE CODIGO = @p0", Cab.TipoDocumento)
                            If tipo.Rows.Count = 0 Then Throw New InvalidOperationException("O tipo de documento " & Cab.TipoDocumento & " não existe.")
                            Dim entidade As Integer = CInt(tipo.Rows(0)(0))
@@ -263,17 +263,5 @@ Public Class DocumentoComercial
         Cab.TotalIva = Math.Round(iva * fator, 2)
         Cab.TotalDocumento = Math.Round((merc + outros) * fator + Cab.TotalIva, 2)
     End Sub
-
-    Private Function Executa(acao As Action) As Integer
-        Try
-            Sessao.Ligacao()
-            acao()
-            mMensagem = ""
-            Return 0
-        Catch ex As Exception
-            mMensagem = ex.Message
-            Return 1
-        End Try
-    End Function
 
 End Class

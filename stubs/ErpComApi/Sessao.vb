@@ -28,6 +28,20 @@ Friend Module Sessao
         Return mConnection
     End Function
 
+    ''' <summary>Runs a call of the API in the open session: 0 when it ends well, 1 with its
+    ''' message in mensagem (what UltimaMensagem gives) otherwise.</summary>
+    Friend Function Executa(ByRef mensagem As String, acao As Action) As Integer
+        Try
+            Ligacao()
+            acao()
+            mensagem = ""
+            Return 0
+        Catch ex As Exception
+            mensagem = ex.Message
+            Return 1
+        End Try
+    End Function
+
     Friend Function Query(sql As String, ParamArray values() As Object) As DataTable
         Dim dt As New DataTable
         Using cn As New SqlConnection(Ligacao()), cmd As New SqlCommand(sql, cn)

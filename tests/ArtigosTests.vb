@@ -40,6 +40,7 @@ Public Class ArtigosTests
             NovoArtigo("LS02", "Dois", ", WEB", ", -1")
             NovoArtigo("LS03", "Tres XYZ", ", WEB", ", -1")
             Assert.Equal({"LS02", "LS03"}, p.ArtigosGet("LS01", 2).Select(Function(x) x.Codigo).ToArray)
+            Assert.Equal(1, StandIn.Sql("SELECT COUNT(*) FROM velvovo_SysLog WHERE Mensagem = @p0", "ArtigosGet INI  DesdeExclusive=LS01 MaxElementos=2").Rows(0)(0))
             Assert.Equal({"LS03"}, p.ArtigosContemNoCodigoGet("", 0, "S03").Select(Function(x) x.Codigo).ToArray)
             Dim ultimo As SbsArtigo = a.ArtigosUltimoAlteradoGet()
             Assert.Equal("LS03", ultimo.Codigo)
@@ -182,7 +183,7 @@ Public Class ArtigosTests
         StandIn.Sql("INSERT INTO DOCGCLIN (TPDOCUM, SERIE, NNUMDOC, ANO, NUMLINHA, ARTIGO, QUANT, PRUNIT, DATA, LINANU) VALUES ('ENC', '1', 901, 2026, 1, 'MF-A', 3, 7.5, @p0, 0), ('ENC', '1', 901, 2026, 2, 'MF-B', 1, 2, @p0, 0)", New Date(2026, 4, 20))
         StandIn.Sql("INSERT INTO U_VELVOVO_DOCGCLIN VALUES ('ENC', '1', 901, 2026, 1, 3, 0, -1, 1), ('ENC', '1', 901, 2026, 2, 1, 0, -1, 1)")
         Using a As New SbsArtigos
-            Dim docs As List(Of SbsDocumentoParaFabrico) = a.ArtigosParaFabricoGet("2026-04-10", "2026-04-10")
+            Dim docs As List(Of SbsDocumentoParaFabrico) = a.ArtigosParaFabricoGet("2026-4-10", "2026-4-10")
             Dim doc As SbsDocumentoParaFabrico = docs.Single(Function(d) d.DocHeader.Cliente = "MFC1")
             Assert.Equal("ENC-1-901-2026", doc.DocHeader.NumeroEncomenda)
             Assert.Equal("REF-9", doc.DocHeader.RefCliente)

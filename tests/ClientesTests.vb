@@ -103,16 +103,20 @@ Public Class ClientesTests
     End Sub
 
     <Fact>
-    Public Sub WebCredentialsAreStoredAndLookedUp()
+    Public Sub WebCredentialsAreStoredAndLookedUpOverHttp()
         NovoCliente("WB01", "Web Lda", "504000001")
-        Using p As ParkingApi = Api()
-            Assert.Equal(EnumResultType.error, p.ClienteUserIdExiste("webuser").Type)
-            Assert.Equal(EnumResultType.success, p.ClienteAutenticacaoUpdate("WB01", "webuser", "s3gredo").Type)
-            Assert.Equal(EnumResultType.success, p.ClienteUserIdExiste("webuser").Type)
-            Assert.Equal("WB01", p.ClientePorAutenticacaoGet("webuser", "s3gredo").Codigo)
-            Assert.Equal(EnumResultType.error, p.ClientePorAutenticacaoGet("webuser", "errada").Type)
-            Assert.Equal(EnumResultType.error, p.ClienteAutenticacaoUpdate("NAOHA", "x", "y").Type)
-        End Using
+        HostTests.OverHttp(
+            Sub(p)
+                Assert.Equal(EnumResultType.error, p.ClienteUserIdExiste("webuser").Type)
+                Assert.Equal(EnumResultType.success, p.ClienteAutenticacaoUpdate("WB01", "webuser", "s3gredo").Type)
+                Assert.Equal(EnumResultType.success, p.ClienteUserIdExiste("webuser").Type)
+                Assert.Equal("WB01", p.ClientePorAutenticacaoGet("webuser", "s3gredo").Codigo)
+                Assert.Equal(EnumResultType.error, p.ClientePorAutenticacaoGet("webuser", "errada").Type)
+                Dim falta As SbsResult = p.ClienteAutenticacaoUpdate("NAOHA", "x", "y")
+                Assert.Equal(EnumResultType.error, falta.Type)
+                Assert.Contains("não existe", falta.Message)
+                Assert.Contains("Password é obrigatória", p.ClienteAutenticacaoUpdate("WB01", "webuser", "").Message)
+            End Sub)
     End Sub
 
     <Fact>

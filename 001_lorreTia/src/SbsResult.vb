@@ -2,9 +2,11 @@ Imports System.Runtime.Serialization
 
 ''' <summary>
 ''' Every entity inherits these three members. The serializer writes base-class members before the
-''' derived class's own ones.
+''' derived class's own ones. Some jobs return an SbsCliente where an SbsResult is declared, so it is a
+''' known type.
 ''' </summary>
 <DataContract()>
+<KnownType(GetType(SbsCliente))>
 Public Class SbsResult
 
     Private _resulttype As EnumResultType

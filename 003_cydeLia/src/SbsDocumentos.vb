@@ -1407,7 +1407,7 @@ imprime_fim:
         Try
 
             CabCtr = sHeader.Split(Chr(254))
-            If CabCtr.Length < 4 Then
+            If CabCtr.Length < 5 Then
                 Res.Type = EnumResultType.Erro
                 Res.Message = "Erro ao processar Cabeçalho : Numero de parametros inválido"
             Else
@@ -1467,7 +1467,7 @@ imprime_fim:
         Try
 
             CabCtr = sHeader.Split(Chr(254))
-            If CabCtr.Length < 11 Then
+            If CabCtr.Length < 12 Then
                 Res.Type = EnumResultType.Erro
                 Res.Message = "Erro ao processar Cabeçalho : Numero de parametros inválido"
             Else
@@ -1530,7 +1530,7 @@ imprime_fim:
         Try
 
             CabCtr = sHeader.Split(Chr(254))
-            If CabCtr.Length < 11 Then
+            If CabCtr.Length < 12 Then
                 Res.Type = EnumResultType.Erro
                 Res.Message = "Erro ao processar Cabeçalho : Numero de parametros inválido"
             Else

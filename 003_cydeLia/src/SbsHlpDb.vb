@@ -311,18 +311,27 @@ Public Class SbsHlpDb
         End Try
         Return ret
     End Function
+
     Public Shared Sub ClientesAutenticacaoUpdate(Codigo As String, UserId As String, Password As String)
-        Dim queryString As String = "UPDATE [CLIENTES] SET [IntranetUsername]=@userid, [IntranetPassword]=@password WHERE [CODIGO]=@codigo" & vbCrLf
-        Using c As New Data.SqlClient.SqlConnection(DbSysBuildConnectionString())
-            Using cmd As New Data.SqlClient.SqlCommand(queryString, c)
+        Dim queryString As String = String.Empty
+        queryString += "UPDATE [CLIENTES] "
+        queryString += "   SET [IntranetUsername]=@userid "
+        queryString += "     , [IntranetPassword]=@password "
+        queryString += " WHERE [CODIGO]=@codigo "
+        Try
+            Using c As New Data.SqlClient.SqlConnection(DbSysBuildConnectionString())
+                Dim cmd As New SqlCommand(queryString, c)
                 cmd.Parameters.AddWithValue("@userid", If(UserId, ""))
                 cmd.Parameters.AddWithValue("@password", If(Password, ""))
                 cmd.Parameters.AddWithValue("@codigo", If(Codigo, ""))
-                c.Open()
+                cmd.Connection.Open()
                 cmd.ExecuteNonQuery()
             End Using
-        End Using
+        Catch ex As Exception
+            Throw ex
+        End Try
     End Sub
+
     Public Shared Function ClientesUltimoAlterado() As DataTable
         Dim ret As New DataTable, queryString As String = String.Empty
         queryString += "SELECT MAX(dbts) AS DBTS FROM [CLIENTES] " & vbCrLf
@@ -1464,8 +1473,8 @@ Public Class SbsHlpDb
         dIni = IIf(dIni.Trim.Length = 0, "1900-01-01", dIni)
         Dim dFim As String = Datafim
         dFim = IIf(dFim.Trim.Length = 0, Now, dFim)
-        dIni = IIf(dIni.Trim.Length > 10, dIni.Substring(0, 10), dIni) + " 00:00:00"
-        dFim = IIf(dFim.Trim.Length > 10, dFim.Substring(0, 10), dFim) + " 23:59:59"
+        dIni = If(dIni.Trim.Length > 10, dIni.Substring(0, 10), dIni) + " 00:00:00"
+        dFim = If(dFim.Trim.Length > 10, dFim.Substring(0, 10), dFim) + " 23:59:59"
         Dim dtIni As DateTime = CType(dIni, DateTime)
         Dim dtFim As DateTime = CType(dFim, DateTime)
         dIni = dtIni.ToString("yyyy-MM-dd")

@@ -132,6 +132,7 @@ Public Class SbsLogger
 
     Public Sub WriteEntryEx(ByVal message As String, ByVal tipo As LogEntryType, ByVal identificador As Long, escreve As Boolean)
         If (escreve) Then
+            WriteEntry(message, tipo, identificador)
         End If
     End Sub
 
@@ -166,7 +167,7 @@ Public Class SbsLogger
                 outEntry.Utilizador = dTable.Rows(0)("Utilizador")
             End If
         Catch ex As Exception
-
+            'se falhar, nao interessa, devolve Nothing
         End Try
 
         Return outEntry

@@ -117,14 +117,20 @@ Public Class DocumentosTests
             Assert.Equal("DC01", cab("TERCEIRO"))
             Assert.Equal(9.0, cab("TOTALDOC"))
 
-            Dim cab12 As String = String.Join(Sep, {"ENC", "1", "1", "DC01", "08-05-2026", "", "", "4700-001", "Braga", "Rua C", "Ana", "V-77"})
-            Assert.Equal(EnumResultType.success, d.DocumentoInsertExVelvano(cab12, linhas).Type)
-            Assert.Equal(EnumResultType.success, d.DocumentoInsertExLions(cab12, linhas).Type)
+            ' An empty date field dates the document today.
+            Dim cab12() As String = {"ENC", "1", "1", "DC01", "", "", "", "4700-001", "Braga", "Rua C", "Ana", "V-77"}
+            Dim velvano As SbsResult = d.DocumentoInsertExVelvano(String.Join(Sep, cab12), linhas)
+            Assert.True(velvano.Type = EnumResultType.success, velvano.Message)
+            Dim data As Object = StandIn.Sql("SELECT DATA FROM DOCGCCAB WHERE TPDOC = 'ENC' AND NNUMDOC = @p0 AND ANO = @p1", CInt(velvano.Message.Split("|"c)(2)), Date.Today.Year).Rows(0)(0)
+            Assert.Equal(Date.Today, CDate(data).Date)
+            Assert.Equal(EnumResultType.success, d.DocumentoInsertExLions(String.Join(Sep, cab12), linhas).Type)
+            Assert.Contains("Numero de parametros inválido", d.DocumentoInsertExLions(String.Join(Sep, cab12.Take(11)), linhas).Message)
 
             Dim semCliente As SbsResult = p.DocumentoInsertEx(String.Join(Sep, {"ENC", "1", "1", "NAOHA", "07-05-2026"}), linhas)
             Assert.Equal(EnumResultType.error, semCliente.Type)
             Assert.Contains("Cliente não existe", semCliente.Message)
-            Assert.Contains("Numero de parametros inválido", p.DocumentoInsertEx(String.Join(Sep, {"ENC", "1", "1"}), linhas).Message)
+            Assert.Contains("Numero de parametros inválido", p.DocumentoInsertEx(String.Join(Sep, {"ENC", "1", "1", "DC01"}), linhas).Message)
+            Assert.Contains("O tipo de documento XX não existe", p.DocumentoInsertEx(String.Join(Sep, {"XX", "1", "1", "DC01", "07-05-2026"}), linhas).Message)
             Assert.Contains("Número de parâmetros inválido", p.DocumentoInsertEx(String.Join(Sep, {"ENC", "1", "1", "DC01", "07-05-2026"}), "DA01" & Sep & "A1").Message)
         End Using
     End Sub

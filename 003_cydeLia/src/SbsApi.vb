@@ -597,13 +597,13 @@ Public Class SbsApi
                 Else
                     lRes = oDoc.Alterar()
                 End If
+            End If
 
-                ' Any non-zero code from Inserir, Finalizar or Alterar reaches here, and this
-                ' message replaces the one set above.
-                If lRes <> 0 Then
-                    iResult.Type = EnumResultType._error
-                    iResult.Message = "SbsApi::DocComercialFinalizar Api Validar : " + oDoc.UltimaMensagem()
-                End If
+            ' Any non-zero code from Validar, Inserir, Finalizar or Alterar reaches here, and this
+            ' message replaces the one set above.
+            If lRes <> 0 Then
+                iResult.Type = EnumResultType._error
+                iResult.Message = "SbsApi::DocComercialFinalizar Api Validar : " + oDoc.UltimaMensagem()
             End If
         Catch lEx As Exception
             iResult.Type = EnumResultType._error

@@ -12,7 +12,7 @@ Public Class CabecalhoDoc
             Return mData
         End Get
         Set(value As Object)
-            mData = If(TypeOf value Is String, Date.ParseExact(value.ToString.Trim, {"dd-MM-yyyy", "yyyy-MM-dd", "dd/MM/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None), CDate(value))
+            mData = CDate(value)
         End Set
     End Property
     Public Property IVAIncluido As Integer
@@ -175,8 +175,21 @@ Public Class DocumentoComercial
         Return Ler(tipo, numero, serie, ano)
     End Function
 
+    ''' <summary>Checks the header as Inserir does: 0 when the document's type and its third party exist.</summary>
     Public Function Validar() As Integer
-        Return 0
+        Return Sessao.Executa(mMensagem, Sub() LerTerceiro(""))
+    End Function
+
+    ''' <summary>The entity of the document's type (TPDOC.ENTIDADE, 1 for a supplier) and in nif the
+    ''' tax number of its third party; throws the ERP's message when either does not exist.</summary>
+    Private Function LerTerceiro(ByRef nif As String) As Integer
+        Dim tipo As DataTable = Sessao.Query("SELECT ENTIDADE FROM TPDOC WHERE CODIGO = @p0", Cab.TipoDocumento)
+        If tipo.Rows.Count = 0 Then Throw New InvalidOperationException("O tipo de documento " & Cab.TipoDocumento & " não existe.")
+        Dim entidade As Integer = CInt(tipo.Rows(0)(0))
+        Dim terceiro As DataTable = Sessao.Query("SELECT NCONTRIB FROM " & If(entidade = 1, "FORNEC", "CLIENTES") & " WHERE CODIGO = @p0", Cab.Terceiro)
+        If terceiro.Rows.Count = 0 Then Throw New InvalidOperationException("A entidade " & Cab.Terceiro & " não existe.")
+        nif = terceiro.Rows(0)(0).ToString
+        Return entidade
     End Function
 
     ''' <summary>Fills a line's description, price and VAT rate from its article.</summary>
@@ -216,12 +229,9 @@ Public Class DocumentoComercial
     ''' <summary>Numbers the document in its type, series and year, computes its totals and writes it.</summary>
     Public Function Inserir() As Integer
         Return Sessao.Executa(mMensagem, Sub()
-                           Dim tipo As DataTable = Sessao.Query("SELECT ENTIDADE FROM TPDOC WHERE CODIGO = @p0", Cab.TipoDocumento)
-                           If tipo.Rows.Count = 0 Then Throw New InvalidOperationException("O tipo de documento " & Cab.TipoDocumento & " não existe.")
-                           Dim entidade As Integer = CInt(tipo.Rows(0)(0))
-                           Dim terceiro As DataTable = Sessao.Query("SELECT NCONTRIB FROM " & If(entidade = 1, "FORNEC", "CLIENTES") & " WHERE CODIGO = @p0", Cab.Terceiro)
-                           If terceiro.Rows.Count = 0 Then Throw New InvalidOperationException("A entidade " & Cab.Terceiro & " não existe.")
-                           If Cab.NumeroContribuinte = "" Then Cab.NumeroContribuinte = terceiro.Rows(0)(0).ToString
+                           Dim nif As String = ""
+                           Dim entidade As Integer = LerTerceiro(nif)
+                           If Cab.NumeroContribuinte = "" Then Cab.NumeroContribuinte = nif
                            Totaliza()
                            Cab.Ano = CDate(Cab.Data).Year
                            Cab.NossoNoDocumento = CInt(Sessao.Query("SELECT COALESCE(MAX(NNUMDOC), 0) + 1 FROM DOCGCCAB WHERE TPDOC = @p0 AND SERIE = @p1 AND ANO = @p2", Cab.TipoDocumento, Cab.Serie, Cab.Ano).Rows(0)(0))

@@ -1,5 +1,6 @@
 ' SQL Server stand-in: one client connection speaking TDS 7.4 (PRELOGIN without encryption,
 ' LOGIN7, SQL batches, RPC calls of sp_executesql and of stored procedures by name).
+' It accepts any login: the user and password are not checked.
 
 Imports System.IO
 Imports System.Net.Sockets

@@ -15,7 +15,6 @@ End Class
 Public Class Crystal2013
 
     Public Enum EnumDestino
-        Impressora
         PDF
     End Enum
 

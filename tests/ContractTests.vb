@@ -22,4 +22,10 @@ Public Class ContractTests
         Assert.Contains(">error</Type>", Text.Encoding.UTF8.GetString(ms.ToArray))
     End Sub
 
+    <Fact>
+    Public Sub AnAdditionalTaxPassesDataAnnotationsValidation()
+        Dim taxa As New SbsTaxaAdicionalEx With {.ClassificacaoTipoTx = 2}
+        Assert.True(ComponentModel.DataAnnotations.Validator.TryValidateObject(taxa, New ComponentModel.DataAnnotations.ValidationContext(taxa), Nothing, True))
+    End Sub
+
 End Class

@@ -448,7 +448,6 @@ Public Class SbsTaxaAdicionalEx
     ''' so setting one does not update the other.
     ''' </summary>
     <DataMember()>
-    <StringLength(50)>
     Public Property ClassificacaoTipoTx As Integer
         Get
             Return _TIPOTXCLASSIFICACAO

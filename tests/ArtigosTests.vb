@@ -42,6 +42,7 @@ Public Class ArtigosTests
             Assert.Equal({"LS02", "LS03"}, p.ArtigosGet("LS01", 2).Select(Function(x) x.Codigo).ToArray)
             Assert.Equal(1, StandIn.Sql("SELECT COUNT(*) FROM velvovo_SysLog WHERE Mensagem = @p0", "ArtigosGet INI  DesdeExclusive=LS01 MaxElementos=2").Rows(0)(0))
             Assert.Equal({"LS03"}, p.ArtigosContemNoCodigoGet("", 0, "S03").Select(Function(x) x.Codigo).ToArray)
+            Assert.Equal({"LS03"}, p.ArtigosContemNoCodigoGet("LS02", 0, "LS0").Select(Function(x) x.Codigo).ToArray)
             Dim ultimo As SbsArtigo = a.ArtigosUltimoAlteradoGet()
             Assert.Equal("LS03", ultimo.Codigo)
             StandIn.Sql("UPDATE ARTIGOS SET NOME = 'Um alterado' WHERE CODIGO = 'LS01'")
@@ -59,22 +60,37 @@ Public Class ArtigosTests
     <Fact>
     Public Sub ThePriceForACustomerFollowsItsPriceLineAndDiscountPlan()
         NovoArtigo("PR01", "Caneta", ", FAMILIA, IVA", ", '7', 3")
+        NovoArtigo("PR00", "Isento", ", IVA", ", 0")
         ClientesTests.NovoCliente("PRC1", "Cliente precos", "506000001")
+        ClientesTests.NovoCliente("PRC2", "Cliente sem grupo", "506000002")
         StandIn.Sql("UPDATE CLIENTES SET TPPRECO = 2, GRUPO_EMPRESA = '5', DESCCOMP = '10' WHERE CODIGO = 'PRC1'")
+        StandIn.Sql("UPDATE CLIENTES SET TPPRECO = 2, GRUPO_EMPRESA = '' WHERE CODIGO = 'PRC2'")
         StandIn.Sql("INSERT INTO ItemSellingPrices VALUES ('PR01', 0, 1, 10), ('PR01', 0, 2, 8), ('PR01', 0, 3, 6)")
         StandIn.Sql("INSERT INTO DiscountDefinition VALUES (1, 10, 0, 0, 0)")
         StandIn.Sql("INSERT INTO DiscountEligibleItem VALUES (1, 5, 7)")
         Using p As ParkingApi = Api(), u As New SbsUtilities
             Assert.Equal(7.2, p.ArtigoPvpParaClienteGet("PR01", "PRC1"), 6)
             Assert.Equal(10.0, p.ArtigoPvpParaClienteGet("PR01", "NAOHA"), 6)
+            Assert.Equal(8.0, p.ArtigoPvpParaClienteGet("PR01", "PRC2"), 6)
+            ' A lookup that fails is a fault, not a price.
+            Dim servidor As String = SbsHlpDb.mDbServer
+            SbsHlpDb.mDbServer = "127.0.0.1,1"
+            Try
+                Assert.Contains("ArtigoPvpParaClienteGet Erro::", Assert.Throws(Of ServiceModel.FaultException)(Function() p.ArtigoPvpParaClienteGet("PR01", "PRC1")).Message)
+            Finally
+                SbsHlpDb.mDbServer = servidor
+            End Try
 
             Dim sim As SbsUtlSimulaPrecosOutput = u.SimulaPreco(New SbsUtlSimulaPrecosInput With {.CodCliente = "PRC1", .Desconto = "10+5", .Quantidade = 2, .PvpSemIVA = 100, .TxIVA = 1.23})
             Assert.Equal(76.95, sim.PrcUnitSemIVA)
             Assert.Equal(189.3, sim.ValTotalComIVA)
+            Assert.Equal(80.55, u.SimulaPreco(New SbsUtlSimulaPrecosInput With {.CodCliente = "PRC1", .Desconto = "10,5", .Quantidade = 1, .PvpSemIVA = 100, .TxIVA = 1}).PrcUnitSemIVA)
+            Assert.Equal(EnumResultType.error, u.SimulaPreco(New SbsUtlSimulaPrecosInput With {.CodCliente = "PRC1", .Desconto = "5+1..2", .Quantidade = 1, .PvpSemIVA = 100, .TxIVA = 1}).Type)
 
             Dim info As SbsUtlArtigoInfoOutput = u.ArtigosInfo(New SbsUtlArtigoInfoInput With {.CodigoArtigo = "PR01", .RegimeIVA = ""})
             Assert.Equal(1.23, info.Artigo.TaxaIVA, 6)
             Assert.Equal(12.3, info.Artigo.PVPComIVA)
+            Assert.Equal(10.0, u.ArtigosInfo(New SbsUtlArtigoInfoInput With {.CodigoArtigo = "PR00", .RegimeIVA = ""}).Artigo.PVPComIVA)
             Assert.Equal(EnumResultType.error, u.ArtigosInfo(New SbsUtlArtigoInfoInput With {.CodigoArtigo = "NAOHA", .RegimeIVA = ""}).Type)
         End Using
     End Sub
@@ -130,6 +146,8 @@ Public Class ArtigosTests
             Assert.Equal(EnumResultType.error, a.TaxasAdicionaisArtigoGet("NAOHA")(0).Type)
             Assert.Contains("TX-ECO", a.TaxasAdicionaisGet().Select(Function(x) x.Codigo))
             Assert.Contains("TX-ECO", a.TaxasAdicionaisExGet().Select(Function(x) x.Codigo))
+            Assert.DoesNotContain(a.TaxasAdicionaisAlteradasGet(Date.Today), Function(x) x.Type <> EnumResultType.success)
+            Assert.DoesNotContain(a.TaxasAdicionaisExAlteradasGet(Date.Today), Function(x) x.Type <> EnumResultType.success)
             Assert.Equal("Ecovalor", a.TaxaAdicionalGet("TX-ECO").Nome)
             Assert.Equal("Nivel 1", a.TaxaAdicionalExGet("TX-ECO").NivelNome)
             Assert.Contains("TX-ECO", a.TaxasAdicionaisExcepcoesGet().Select(Function(x) x.Taxa))
@@ -187,6 +205,7 @@ Public Class ArtigosTests
             Dim doc As SbsDocumentoParaFabrico = docs.Single(Function(d) d.DocHeader.Cliente = "MFC1")
             Assert.Equal("ENC-1-901-2026", doc.DocHeader.NumeroEncomenda)
             Assert.Equal("REF-9", doc.DocHeader.RefCliente)
+            Assert.Equal("10-04-2026", doc.DocHeader.DataEncomenda)
             Assert.Equal({"MF-A", "MF-B"}, doc.DocLines.Select(Function(l) l.Variante).ToArray)
             Assert.Equal(3.0, doc.DocLines(0).Quantidade)
             Assert.Empty(a.ArtigosParaFabricoGet("2026-04-11", "2026-04-30"))

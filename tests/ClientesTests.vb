@@ -17,8 +17,10 @@ Public Class ClientesTests
     <Fact>
     Public Sub ACustomerIsFoundByCodeTaxNumberPhoneAndEmail()
         NovoCliente("LK01", "Lookup Lda", "501000001", "253000001", "lookup@exemplo.pt")
+        StandIn.Sql("INSERT INTO CLCLIE (CODIGO, CL01) VALUES ('LK01', 'guardada')")
         Using p As ParkingApi = Api(), c As New SbsClientes, u As New SbsUtilities
             Assert.Equal("Lookup Lda", p.ClienteGet("lk01").Nome)
+            Assert.Equal("", p.ClienteGet("lk01").PassWord)
             Assert.Equal("LK01", p.ClientePorNifGet("501000001").Codigo)
             Assert.Equal("LK01", c.ClientePorTelefoneGet("253000001").Codigo)
             Assert.Equal("LK01", c.ClientePorEmailGet("lookup@exemplo.pt").Codigo)
@@ -62,6 +64,12 @@ Public Class ClientesTests
             Assert.Equal("PT", novo.Pais)
             Assert.Equal("", novo.Nome)
         End Using
+
+        ' Web customers number on from the last W code.
+        NovoCliente("W1000", "Web mil", "509100000")
+        Using web As New SbsClientes("{79316A4D-FC37-47B8-89D6-4B31F24AF9AE}")
+            Assert.Equal("W1001", web.ClienteCreate().Codigo)
+        End Using
     End Sub
 
     <Fact>
@@ -104,18 +112,18 @@ Public Class ClientesTests
 
     <Fact>
     Public Sub WebCredentialsAreStoredAndLookedUpOverHttp()
-        NovoCliente("WB01", "Web Lda", "504000001")
+        NovoCliente("AU01", "Web Lda", "504000001")
         HostTests.OverHttp(
             Sub(p)
                 Assert.Equal(EnumResultType.error, p.ClienteUserIdExiste("webuser").Type)
-                Assert.Equal(EnumResultType.success, p.ClienteAutenticacaoUpdate("WB01", "webuser", "s3gredo").Type)
+                Assert.Equal(EnumResultType.success, p.ClienteAutenticacaoUpdate("AU01", "webuser", "s3gredo").Type)
                 Assert.Equal(EnumResultType.success, p.ClienteUserIdExiste("webuser").Type)
-                Assert.Equal("WB01", p.ClientePorAutenticacaoGet("webuser", "s3gredo").Codigo)
+                Assert.Equal("AU01", p.ClientePorAutenticacaoGet("webuser", "s3gredo").Codigo)
                 Assert.Equal(EnumResultType.error, p.ClientePorAutenticacaoGet("webuser", "errada").Type)
                 Dim falta As SbsResult = p.ClienteAutenticacaoUpdate("NAOHA", "x", "y")
                 Assert.Equal(EnumResultType.error, falta.Type)
                 Assert.Contains("não existe", falta.Message)
-                Assert.Contains("Password é obrigatória", p.ClienteAutenticacaoUpdate("WB01", "webuser", "").Message)
+                Assert.Contains("Password é obrigatória", p.ClienteAutenticacaoUpdate("AU01", "webuser", "").Message)
             End Sub)
     End Sub
 

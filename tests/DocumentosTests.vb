@@ -117,13 +117,15 @@ Public Class DocumentosTests
             Assert.Equal("DC01", cab("TERCEIRO"))
             Assert.Equal(9.0, cab("TOTALDOC"))
 
-            ' An empty date field dates the document today.
+            ' An empty date field dates the document today, with no time.
             Dim cab12() As String = {"ENC", "1", "1", "DC01", "", "", "", "4700-001", "Braga", "Rua C", "Ana", "V-77"}
+            Dim dataDe = Function(posto As SbsResult) CDate(StandIn.Sql("SELECT DATA FROM DOCGCCAB WHERE TPDOC = 'ENC' AND NNUMDOC = @p0 AND ANO = @p1", CInt(posto.Message.Split("|"c)(2)), Date.Today.Year).Rows(0)(0))
             Dim velvano As SbsResult = d.DocumentoInsertExVelvano(String.Join(Sep, cab12), linhas)
             Assert.True(velvano.Type = EnumResultType.success, velvano.Message)
-            Dim data As Object = StandIn.Sql("SELECT DATA FROM DOCGCCAB WHERE TPDOC = 'ENC' AND NNUMDOC = @p0 AND ANO = @p1", CInt(velvano.Message.Split("|"c)(2)), Date.Today.Year).Rows(0)(0)
-            Assert.Equal(Date.Today, CDate(data).Date)
-            Assert.Equal(EnumResultType.success, d.DocumentoInsertExLions(String.Join(Sep, cab12), linhas).Type)
+            Assert.Equal(Date.Today, dataDe(velvano))
+            Dim lions As SbsResult = d.DocumentoInsertExLions(String.Join(Sep, cab12), linhas)
+            Assert.True(lions.Type = EnumResultType.success, lions.Message)
+            Assert.Equal(Date.Today, dataDe(lions))
             Assert.Contains("Numero de parametros inválido", d.DocumentoInsertExLions(String.Join(Sep, cab12.Take(11)), linhas).Message)
 
             Dim semCliente As SbsResult = p.DocumentoInsertEx(String.Join(Sep, {"ENC", "1", "1", "NAOHA", "07-05-2026"}), linhas)

@@ -42,6 +42,14 @@ Public Class LoggerTests
         Assert.Equal(-1L, log.ReadEntryLast("LoggerTests", 8).Id)
         Assert.Equal({"antiga"}, StandIn.Sql("SELECT Mensagem FROM velvovo_SysLogHist WHERE Identificador = 8").Rows.Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
 
+        ' A copy that fails, here on an Id the archive already holds, leaves the old entries in the log.
+        StandIn.Sql("INSERT INTO velvovo_SysLog (DataCriacao, Tipo, Mensagem, Identificador, Origem) VALUES (@p0, 4, 'repetida', 9, 'LoggerTests')", Date.Now.AddDays(-40))
+        StandIn.Sql("INSERT INTO velvovo_SysLogHist SELECT * FROM velvovo_SysLog WHERE Mensagem = 'repetida'")
+        log = NewLogger("LoggerTests")
+        Assert.NotEqual(-1L, log.ReadEntryLast("LoggerTests", 9).Id)
+        StandIn.Sql("DELETE FROM velvovo_SysLog WHERE Mensagem = 'repetida'")
+        StandIn.Sql("DELETE FROM velvovo_SysLogHist WHERE Mensagem = 'repetida'")
+
         Assert.Equal(lorreTia.EnumResultType.success, log.MoveAllEntrysToHist().Type)
         Assert.Equal(0, log.NumEntrys())
         Assert.Equal(-1L, log.ReadEntryLast("LoggerTests", 7).Id)
@@ -49,13 +57,14 @@ Public Class LoggerTests
     End Sub
 
     <Fact>
-    Public Sub AnUnreachableDatabaseFailsTheConstructorButNotWriteEntry()
+    Public Sub AnUnreachableDatabaseFailsTheConstructorAndReadsButNotWriteEntry()
         Dim cs As String = "data source=127.0.0.1,1;initial catalog=x;user id=sa;password=x;Connect Timeout=2"
         Assert.ThrowsAny(Of Exception)(Function() New SbsLogger(cs, "x", "y"))
         Dim log As SbsLogger = NewLogger("LoggerTests2")
         Dim field = GetType(SbsLogger).GetField("mConnstr", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         field.SetValue(log, cs)
         log.WriteEntry("perdida")
+        Assert.ThrowsAny(Of Exception)(Function() log.ReadEntryLast("LoggerTests2", -1))
     End Sub
 
 End Class

@@ -23,4 +23,11 @@ Public Class SettingsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub WithoutTheFinalizeKeyDocumentsAreNotFinalized()
+        Dim s As New WsSettings
+        GetType(WsSettings).GetField("mDocEncFinaliza", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(s, Nothing)
+        Assert.False(s.DocEncFinaliza)
+    End Sub
+
 End Class

@@ -5,7 +5,8 @@ Imports lorreTia
 ''' Facade over four business-software connectors. No method lets an exception escape: each one
 ''' catches it and returns an object whose Type is rtErro and whose Message is "&lt;Method&gt;
 ''' Erro:: " plus the exception text. Only one level of InnerException is added, on a new line.
-''' Callers must check Type on the returned object.
+''' Callers must check Type on the returned object. ArtigoPvpParaClienteGet returns a bare
+''' number, so it answers with a SOAP fault that carries that text instead.
 ''' </summary>
 Public Class ParkingApi
     Implements IParkingApi
@@ -348,8 +349,8 @@ Public Class ParkingApi
     End Function
 
     ''' <summary>
-    ''' When the connector throws, this returns 0, and no error text reaches the caller. A zero
-    ''' price and a failed lookup look the same from outside.
+    ''' When the connector throws, the caller gets a SOAP fault with the error text, so a failed
+    ''' lookup is not taken for a price.
     ''' </summary>
     Function ArtigoPvpParaClienteGet(Artigo As String, Cliente As String) As Double Implements IParkingApi.ArtigoPvpParaClienteGet
         Dim pvp As Double = 0
@@ -361,6 +362,7 @@ Public Class ParkingApi
             result.Type = EnumResultType.rtErro
             result.Message = "ArtigoPvpParaClienteGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then result.Message &= vbCrLf & ex.InnerException.Message
+            Throw New ServiceModel.FaultException(result.Message)
         End Try
         Return pvp
     End Function

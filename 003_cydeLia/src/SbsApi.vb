@@ -256,6 +256,10 @@ Public Class SbsApi
                 If IsNothing(mNxtParAplicacao) Then
                     lResult.Type = EnumResultType._error
                     lResult.Message = "SbsApi::Inicializar: Não foi possivel inicializar Parametros da Aplicãção da API."
+                    ' The session started, so it is ended and released here: Terminar would not.
+                    mNxtApi.Terminar()
+                    Me.ReleaseComObject(mNxtApi)
+                    mNxtApi = Nothing
                 Else
                     ' The instance is marked initialised only when both the session and the
                     ' parameters object exist.
@@ -328,12 +332,11 @@ Public Class SbsApi
 
             sErrTxt = ""
             lErrNum = 0
-            ' GE_CEM2022_40 matches no branch and keeps the default file name set above.
             If mVersao = VersoesGestaoEmpresarial.GE_Next Then
                 sFile = mPercNxtLog + "\SageNGCOApi.xml"
             ElseIf mVersao = VersoesGestaoEmpresarial.GE_BUSINESS Then
                 sFile = mPercNxtLog + "\SageBGCOApi.xml"
-            ElseIf mVersao = VersoesGestaoEmpresarial.GE_CEM Or mVersao = VersoesGestaoEmpresarial.GE_CEM2022 Then
+            ElseIf mVersao = VersoesGestaoEmpresarial.GE_CEM Or mVersao = VersoesGestaoEmpresarial.GE_CEM2022 Or mVersao = VersoesGestaoEmpresarial.GE_CEM2022_40 Then
                 sFile = mPercNxtLog + "\Sage1GCOApi.xml"
             End If
 
@@ -405,6 +408,7 @@ Public Class SbsApi
             mResult.Type = EnumResultType._error
             mResult.Message = "SbsApi::ClienteAlocar Erro: " + lEx.Message
             GenericReleaseApiObject(jCli)
+            jCli = Nothing
         End Try
         Return jCli
     End Function
@@ -505,6 +509,7 @@ Public Class SbsApi
             mResult.Type = EnumResultType._error
             mResult.Message = "SbsApi::DocComercialLer Erro: " + lEx.Message
             GenericReleaseApiObject(jDoc)
+            jDoc = Nothing
         End Try
 
         Return jDoc

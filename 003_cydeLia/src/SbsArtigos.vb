@@ -114,7 +114,7 @@ Public Class SbsArtigos
         Finally
         End Try
 
-        gl_Log.WriteEntryEx("DescritoresGet FIM  Numelem returned " & Result.Count.ToString, SbsLogger.LogEntryType.EntryError, 1, True)
+        gl_Log.WriteEntryEx("DescritoresGet FIM  Numelem returned " & Result.Count.ToString, SbsLogger.LogEntryType.EntryInformation, 1, True)
         gl_Log.WriteEntry("DescritoresGet FIM  Numelem returned " & Result.Count.ToString, SbsLogger.LogEntryType.EntryInformation, gl_Settings.LogTipoArtigos = WsSettings.EnumTipoLog.EmDebug)
         Return Result
     End Function
@@ -394,7 +394,7 @@ Public Class SbsArtigos
         Finally
         End Try
 
-        gl_Log.WriteEntryEx("ArtigosGet FIM  Numelem returned " & Result.Count.ToString, SbsLogger.LogEntryType.EntryError, 1, True)
+        gl_Log.WriteEntryEx("ArtigosGet FIM  Numelem returned " & Result.Count.ToString, SbsLogger.LogEntryType.EntryInformation, 1, True)
         gl_Log.WriteEntry("ArtigosGet FIM  Numelem returned " & Result.Count.ToString, SbsLogger.LogEntryType.EntryInformation, gl_Settings.LogTipoArtigos = WsSettings.EnumTipoLog.EmDebug)
         Return Result
     End Function
@@ -528,7 +528,7 @@ Public Class SbsArtigos
         Dim lBusca As String = String.Empty
 
         gl_Log.WriteEntry("ArtigosContemNoCodigoGet INI  DesdeExclusive=" & DesdeExclusive & " MaxElementos=" & MaxElementos.ToString & " Contem=" & Contem, SbsLogger.LogEntryType.EntryInformation, gl_Settings.LogTipoArtigos = WsSettings.EnumTipoLog.EmDebug)
-        lBusca = "A.CODIGO LIKE '%" + SqlTexto(Contem) + "%' "
+        lBusca = "A.CODIGO>'" & SqlTexto(DesdeExclusive) & "' AND A.CODIGO LIKE '%" + SqlTexto(Contem) + "%' "
 
         Try
 
@@ -594,14 +594,14 @@ Public Class SbsArtigos
             Dim dtClientesLight As DataTable = SbsHlpDb.ClientesGenericQueryLight("C.[CODIGO]='" & SqlTexto(Cliente) & "' ", "")  'nivel de preco e familia
             If dtClientesLight.Rows.Count > 0 Then
                 lRow = dtClientesLight.Rows(0)
-                lNivelCliente = SbsHlpDb.NotNull(lRow("GRUPO"), 0)
+                lNivelCliente = Val(SbsHlpDb.NotNull(lRow("GRUPO"), 0))
                 lLinhaPrecos = SbsHlpDb.NotNull(lRow("LINPRECO"), 0)
             End If
 
             Dim dtArtLight As DataTable = SbsHlpDb.ArtigosGenericQueryLight("A.CODIGO='" & SqlTexto(Artigo) & "'", "")  'nivel de preco e familia
             If dtArtLight.Rows.Count > 0 Then
                 lRow = dtArtLight.Rows(0)
-                lCodFamilia = SbsHlpDb.NotNull(lRow("Familia"), 0)
+                lCodFamilia = Val(SbsHlpDb.NotNull(lRow("Familia"), 0))
             End If
 
 
@@ -674,6 +674,7 @@ Public Class SbsArtigos
             Result.Message = "ArtigoPvpParaClienteGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then Result.Message += vbCrLf & ex.InnerException.Message
             gl_Log.WriteEntry(Result.Message, SbsLogger.LogEntryType.EntryError)
+            Throw
         Finally
 
         End Try
@@ -1189,7 +1190,7 @@ Public Class SbsArtigos
 
         gl_Log.WriteEntry("TaxasAdicionaisAlteradasGet INI  desde=" & desde.ToString, SbsLogger.LogEntryType.EntryInformation, gl_Settings.LogTipoArtigos = WsSettings.EnumTipoLog.EmDebug)
         Try
-            Dim lBusca As String = "AR.DBTS >= " & desde.ToString & " AR.TAXA<>'' AND AR.ARTOUDES=-1 AND AR.INACTIVO=0 "
+            Dim lBusca As String = "AR.DBTS >= '" & Format(desde, "yyyyMMdd") & "' AND AR.TAXA<>'' AND AR.ARTOUDES=-1 AND AR.INACTIVO=0 "
             Dim dtTaxas As DataTable = SbsHlpDb.TxAdicionaisGenericQuery(lBusca, "AR.CODIGO", 0, False)
 
             For Each Row As DataRow In dtTaxas.Rows
@@ -1220,7 +1221,7 @@ Public Class SbsArtigos
 
         gl_Log.WriteEntry("TaxasAdicionaisExAlteradasGet INI  desde=" & desde.ToString, SbsLogger.LogEntryType.EntryInformation, gl_Settings.LogTipoArtigos = WsSettings.EnumTipoLog.EmDebug)
         Try
-            Dim lBusca As String = "CONVERT(VARCHAR(19),AR.DBTS,102) >= " & desde.ToString & " AND AR.TAXA<>'' AND AR.ARTOUDES=-1 AND AR.INACTIVO=0 "
+            Dim lBusca As String = "CONVERT(VARCHAR(19),AR.DBTS,102) >= '" & Format(desde, "yyyy.MM.dd") & "' AND AR.TAXA<>'' AND AR.ARTOUDES=-1 AND AR.INACTIVO=0 "
             Dim dtTaxas As DataTable = SbsHlpDb.TxAdicionaisGenericQuery(lBusca, "AR.CODIGO", 0, True)
 
             For Each Row As DataRow In dtTaxas.Rows
@@ -1673,11 +1674,11 @@ Public Class SbsArtigos
 
                     lHeader.DocHeader.Cliente = SbsHlpDb.NotNull(Row("CODCLIENTE"), "")
                     lData = SbsHlpDb.NotNull(Row("ENCDATAALTERACAO"), "")
-                    lHeader.DocHeader.DataAlteracao = IIf(lData = "", "", String.Format(lData, "dd-MM-yyyy"))
+                    lHeader.DocHeader.DataAlteracao = If(lData = "", "", Format(CDate(lData), "dd-MM-yyyy"))
                     lData = SbsHlpDb.NotNull(Row("ENCDATACRIACAO"), "")
-                    lHeader.DocHeader.DataCriacao = IIf(lData = "", "", String.Format(lData, "dd-MM-yyyy"))
+                    lHeader.DocHeader.DataCriacao = If(lData = "", "", Format(CDate(lData), "dd-MM-yyyy"))
                     lData = SbsHlpDb.NotNull(Row("ENCDATA"), "")
-                    lHeader.DocHeader.DataEncomenda = IIf(lData = "", "", String.Format(lData, "dd-MM-yyyy"))
+                    lHeader.DocHeader.DataEncomenda = If(lData = "", "", Format(CDate(lData), "dd-MM-yyyy"))
                     lHeader.DocHeader.NumeroEncomenda = SbsHlpDb.NotNull(Row("ENCOMENDA"), "")
                     lHeader.DocHeader.RefCliente = SbsHlpDb.NotNull(Row("ENCREFCLIENTE"), "")
                     lHeader.DocHeader.TipoEncomenda = SbsHlpDb.NotNull(Row("TIPOENCOMENDA"), 0)
@@ -1689,7 +1690,7 @@ Public Class SbsArtigos
                 Dim lLine As New SbsArtigosFabricoLine
 
                 lData = SbsHlpDb.NotNull(Row("DATAPREVENTREGA"), "")
-                lLine.DataEntrega = IIf(lData = "", "", String.Format(lData, "dd-MM-yyyy"))
+                lLine.DataEntrega = If(lData = "", "", Format(CDate(lData), "dd-MM-yyyy"))
                 lLine.NumeroLinha = SbsHlpDb.NotNull(Row("NUMLINHA"), 0)
                 lLine.PrVendaUn = SbsHlpDb.NotNull(Row("PRUNIT"), 0)
                 lLine.Quantidade = SbsHlpDb.NotNull(Row("QTAFABRICAR"), 0)

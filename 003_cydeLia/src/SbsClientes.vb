@@ -836,6 +836,7 @@ Public Class SbsClientes
                     If sbsapi.Estado().Type = EnumResultType.RetCode_OK Then
                         InvResult = CopyClienteFromEntityToApi(result, oApi)
                     Else
+                        InvResult = sbsapi.Estado()
                         result.Type = InvResult.Type
                         result.Message = InvResult.Message
                         result.Erro = InvResult.Erro
@@ -910,6 +911,8 @@ Public Class SbsClientes
                     cliGet.Telefone = Telef
                     cliGet.NumeroContribuinte = Nif
                     cliGet.Email = email
+                Else
+                    result = cliGet
                 End If
                 gl_Log.WriteEntry("ClienteUpdateEx 1 " & SbsHlpDb.DataClassToString(GetType(SbsCliente), result),
                                   SbsLogger.LogEntryType.EntryInformation, gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug)
@@ -917,17 +920,17 @@ Public Class SbsClientes
                 '*************************************************************
                 'Conversão
                 InvResult = sbsapi.Inicializar(gl_Settings.ApiPercursoWin, gl_Settings.ApiPercursoLog, gl_Settings.ApiEmpresa, gl_Settings.ApiUser, gl_Settings.ApiPassWord, gl_Settings.ApiUserAlt, gl_Settings.ApiPassWordAlt)
-            End If
 
-            If InvResult.Type <> EnumResultType.RetCode_OK Then
-                result.Type = InvResult.Type
-                result.Erro = InvResult.Erro
-                result.Message = InvResult.Message
-            Else
-                oApi = sbsapi.ClienteLer(Codigo)
-            End If
-            If sbsapi.Estado().Type = EnumResultType.RetCode_OK Then
-                result = CopyClienteFromEntityToApi(cliGet, oApi)
+                If InvResult.Type <> EnumResultType.RetCode_OK Then
+                    result.Type = InvResult.Type
+                    result.Erro = InvResult.Erro
+                    result.Message = InvResult.Message
+                Else
+                    oApi = sbsapi.ClienteLer(Codigo)
+                End If
+                If result.Type = EnumResultType.RetCode_OK AndAlso sbsapi.Estado().Type = EnumResultType.RetCode_OK Then
+                    result = CopyClienteFromEntityToApi(cliGet, oApi)
+                End If
             End If
             '*************************************************************
             '*************************************************************
@@ -1146,7 +1149,7 @@ Public Class SbsClientes
                     If tbl1.Rows.Count > 0 Then
                         Dim _RecLine As DataRow = tbl1.Rows(0)
                         NumeroFinal = SbsHlpDb.NotNull(_RecLine("ULTCODIGO"), "")
-                        NumeroFinal = NumeroFinal.Substring(2, NumeroFinal.Length - 2)
+                        NumeroFinal = Mid(NumeroFinal, 2)
                         Dim vVal As Integer = 0
                         Integer.TryParse(NumeroFinal, vVal)
                         vVal = vVal + 1

@@ -619,7 +619,7 @@ Public Class SbsDocumentos
         Dim szId As String = Guid.NewGuid.ToString
         szId = IIf(szId.Length > 30, szId.Substring(0, 30), szId)
         gl_Log.WriteEntry("DocumentoInsert INI" & szId & ": Versao " & gl_Settings.AppVersao, SbsLogger.LogEntryType.EntryInformation, (gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug))
-        LogDocumento((gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug), "DocumentoInsert INI", Doc)
+        LogDocumento((gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug) AndAlso Doc IsNot Nothing, "DocumentoInsert INI", Doc)
 
         Try
 
@@ -1412,8 +1412,8 @@ imprime_fim:
                 Res.Message = "Erro ao processar Cabeçalho : Numero de parametros inválido"
             Else
 
-                ' An empty date field takes the current time.
-                pData = IIf(CabCtr(4) <> "", String.Format(CabCtr(4), "dd-MM-yyyy"), String.Format(Now, "dd-MM-yyyy"))
+                ' An empty date field takes today's date.
+                pData = IIf(CabCtr(4) <> "", String.Format(CabCtr(4), "dd-MM-yyyy"), Format(Now, "dd-MM-yyyy"))
 
                 ' The date text is padded or cut to exactly 10 characters. An 8-character
                 ' value gets two trailing spaces, and longer text is cut at 10.
@@ -1472,7 +1472,7 @@ imprime_fim:
                 Res.Message = "Erro ao processar Cabeçalho : Numero de parametros inválido"
             Else
 
-                oDocApi.cab.Data = IIf(CabCtr(4) <> "", String.Format(CabCtr(4), "dd-MM-yyyy"), String.Format(Now, "dd-MM-yyyy"))
+                oDocApi.cab.Data = IIf(CabCtr(4) <> "", String.Format(CabCtr(4), "dd-MM-yyyy"), Format(Now, "dd-MM-yyyy"))
                 oDocApi.cab.IVAIncluido = -1
 
                 oDocApi.cab.TipoDocumento = IIf(CabCtr(0) <> "", CabCtr(0).ToUpper, gl_Settings.DocEncTipoDoc)
@@ -1535,7 +1535,7 @@ imprime_fim:
                 Res.Message = "Erro ao processar Cabeçalho : Numero de parametros inválido"
             Else
 
-                oDocApi.cab.Data = IIf(CabCtr(4) <> "", String.Format(CabCtr(4), "dd-MM-yyyy"), String.Format(Now, "dd-MM-yyyy"))
+                oDocApi.cab.Data = IIf(CabCtr(4) <> "", String.Format(CabCtr(4), "dd-MM-yyyy"), Format(Now, "dd-MM-yyyy"))
                 oDocApi.cab.IVAIncluido = 0
 
                 oDocApi.cab.TipoDocumento = IIf(CabCtr(0) <> "", CabCtr(0).ToUpper, gl_Settings.DocEncTipoDoc)
@@ -2207,7 +2207,7 @@ imprime_fim:
 
             swWriter.Close()
         Catch ex As Exception
-
+            Throw ex
         End Try
 
     End Sub

@@ -12,8 +12,8 @@ Public Class SbsHlpDb
 
     Public Shared mDbServer As String = "dbserver.example"
     Public Shared mDbDataBase As String = "SAMPLEDB"
-    Public Shared mDbUserId As String = "sa"
-    Public Shared mDbPassword As String = "<password>"
+    Public Shared mDbUserId As String = String.Empty
+    Public Shared mDbPassword As String = String.Empty
     Public Shared mDbVersao As String = "SQL"
     Public Shared mConfigFile As String = String.Empty
 #End Region
@@ -81,6 +81,7 @@ Public Class SbsHlpDb
                 Dim cmd As New SqlCommand(queryString, c)
                 cmd.Connection.Open()
                 cmd.ExecuteNonQuery()
+                ret = True
 
             End Using
 
@@ -188,7 +189,7 @@ Public Class SbsHlpDb
         queryString += "         	  ,C.[OBS2]   " & vbCrLf
         queryString += "         	  ,C.[PAIS]   " & vbCrLf
         queryString += "         	  ,P.DESCR			AS PAISDESCR    " & vbCrLf
-        queryString += "         	  ,L.CL01			AS PASSWORD   " & vbCrLf
+        queryString += "         	  ,''				AS PASSWORD   " & vbCrLf
         queryString += "         	  ,C.[PLAFOND]   " & vbCrLf
         queryString += "         	  ,C.[REGVCT]   " & vbCrLf
         queryString += "         	  ,C.[SITIO]   " & vbCrLf

@@ -98,7 +98,7 @@ Public Class SbsLogger
         sSql &= "     ( " + vbCrLf
         ' DataCriacao is stamped from the local clock, while the cleanups compare it against
         ' SYSDATETIME on the database server.
-        sSql &= "          '" & Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "' " + vbCrLf
+        sSql &= "          @DataCriacao " + vbCrLf
         ' The enum's numeric value (1, 2 or 4) is stored. It matches the Tipo test in
         ' ExistEntryErrors and the TipoDescr mapping in the readers.
         sSql &= "         ," & tipo & "  " + vbCrLf
@@ -113,6 +113,7 @@ Public Class SbsLogger
         Try
             Using cn As New SqlClient.SqlConnection(mConnstr)
                 Using cmd As New SqlClient.SqlCommand(sSql)
+                    cmd.Parameters.AddWithValue("@DataCriacao", Date.Now)
                     ' Apostrophes are removed from the message before it is stored. Mensagem
                     ' is nvarchar(4000) NOT NULL, so a longer text makes the insert fail and
                     ' the catch below drops the entry.
@@ -212,8 +213,7 @@ Public Class SbsLogger
                     adapt.Fill(dTable)
                 End Using
                 cn.Close()
-                ' Id = -1 marks that no entry matched. If the query fails, the entry is
-                ' returned as constructed, without that marker.
+                ' Id = -1 marks that no entry matched. A failed query is rethrown.
                 If dTable.Rows.Count = 0 Then
                     outEntry.Id = -1
                 Else
@@ -223,11 +223,12 @@ Public Class SbsLogger
                     outEntry.Message = dTable.Rows(0)("Mensagem")
                     outEntry.Identificador = dTable.Rows(0)("Identificador")
                     outEntry.Origem = dTable.Rows(0)("Origem")
-                    outEntry.Utilizador = dTable.Rows(0)("Utilizador")
+                    ' Utilizador is the one nullable column.
+                    outEntry.Utilizador = SbsHlpDb.NotNull(dTable.Rows(0)("Utilizador"), Nothing)
                 End If
             End Using
         Catch ex As Exception
-
+            Throw ex
         End Try
 
         Return outEntry
@@ -435,13 +436,14 @@ Public Class SbsLogger
     End Function
 
     ''' <summary>
-    ''' Moves rows older than Numdias days to the archive. The copy runs before the delete in
-    ''' one batch, and copied rows keep their Id. Returns False on any failure instead of
+    ''' Moves rows older than Numdias days to the archive. The delete runs only after the copy
+    ''' succeeded, and copied rows keep their Id. Returns False on any failure instead of
     ''' throwing.
     ''' </summary>
     Private Function CleanEntrysOlderThan(Numdias As Integer) As Boolean
         Dim retval As Boolean = True
         Dim sSql As String = String.Empty
+        Dim sDel As String = String.Empty
 
         Try
             sSql &= "INSERT INTO	[velvovo_SysLogHist] " + vbCrLf
@@ -450,13 +452,16 @@ Public Class SbsLogger
             sSql &= "     WHERE       (datacriacao < DATEADD(day, -" & Numdias & ", SYSDATETIME())) " + vbCrLf
             sSql &= "     ORDER BY    velvovo_SysLog.Id  " + vbCrLf
             sSql &= ";" + vbCrLf
-            sSql &= "DELETE FROM [velvovo_SysLog] WHERE (datacriacao < DATEADD(day, -" & Numdias & ", SYSDATETIME())) " + vbCrLf
+            sDel = "DELETE FROM [velvovo_SysLog] WHERE (datacriacao < DATEADD(day, -" & Numdias & ", SYSDATETIME())) " + vbCrLf
 
 
             Using cn As New SqlClient.SqlConnection(mConnstr)
                 Using cmd As New SqlClient.SqlCommand(sSql)
                     cmd.Connection = cn
                     cn.Open()
+                    cmd.ExecuteNonQuery()
+                    ' A failed copy throws above, so the rows it did not archive stay in the log.
+                    cmd.CommandText = sDel
                     cmd.ExecuteNonQuery()
                     cn.Close()
                 End Using
@@ -496,12 +501,13 @@ Public Class SbsLogger
     End Function
 
     ''' <summary>
-    ''' Copies the NumElements lowest Ids to the archive, then deletes NumElements rows from the
-    ''' log in the same batch. Returns False on failure.
+    ''' Copies the NumElements lowest Ids to the archive, then, once the copy succeeded, deletes
+    ''' those rows from the log. Returns False on failure.
     ''' </summary>
     Public Function MoveTopEntrysToHist(NumElements As Integer) As Boolean
         Dim retval As Boolean = True
         Dim sSql As String = String.Empty
+        Dim sDel As String = String.Empty
 
         Try
             sSql &= "INSERT INTO	[velvovo_SysLogHist] " + vbCrLf
@@ -510,13 +516,16 @@ Public Class SbsLogger
             sSql &= "     ORDER BY    velvovo_SysLog.Id  " + vbCrLf
             sSql &= ";" + vbCrLf
 
-            sSql &= " DELETE  TOP ( " & NumElements & ")  " + vbCrLf
-            sSql &= "     FROM        [velvovo_SysLog]  " + vbCrLf
+            sDel &= " DELETE  TOP ( " & NumElements & ")  " + vbCrLf
+            sDel &= "     FROM        [velvovo_SysLog]  " + vbCrLf
+            sDel &= "     WHERE       Id IN (SELECT Id FROM [velvovo_SysLogHist])  " + vbCrLf
 
             Using cn As New SqlClient.SqlConnection(mConnstr)
                 Using cmd As New SqlClient.SqlCommand(sSql)
                     cmd.Connection = cn
                     cn.Open()
+                    cmd.ExecuteNonQuery()
+                    cmd.CommandText = sDel
                     cmd.ExecuteNonQuery()
                     cn.Close()
                 End Using
@@ -530,8 +539,9 @@ Public Class SbsLogger
     End Function
 
     ''' <summary>
-    ''' The log is cleared only after the copy succeeds. Each failure sets an error type and
-    ''' message. Otherwise the result is returned as constructed.
+    ''' The log is cleared only after the copy succeeds, and only of the rows that stand in the
+    ''' archive. Each failure sets an error type and message. Otherwise the result is returned
+    ''' as constructed.
     ''' </summary>
     Public Function MoveAllEntrysToHist() As lorreTia.SbsResult
         Dim retval As New lorreTia.SbsResult
@@ -704,7 +714,7 @@ Public Class SbsLogger
         Try
             ' Any name other than the log table clears the archive.
             If (tablename = mLogName) Then
-                sSql = "DELETE FROM [velvovo_SysLog] " + vbCrLf
+                sSql = "DELETE FROM [velvovo_SysLog] WHERE Id IN (SELECT Id FROM [velvovo_SysLogHist]) " + vbCrLf
             Else
                 sSql = "DELETE FROM [velvovo_SysLogHist] " + vbCrLf
             End If

@@ -289,6 +289,9 @@ Public Class SbsUtilities
                                 objResult.Artigo.TaxaIVA = CDbl(SbsHlpDb.NotNull(row2("TX3"), 0) / 100 + 1)
                             Case 4
                                 objResult.Artigo.TaxaIVA = CDbl(SbsHlpDb.NotNull(row2("TX4"), 0) / 100 + 1)
+                            Case Else
+                                ' Any other code, such as 0 for an exempt article, carries no VAT.
+                                objResult.Artigo.TaxaIVA = 1
                         End Select
                     Else
                         objResult.Artigo.TaxaIVA = ArtigoIVA
@@ -374,7 +377,7 @@ Public Class SbsUtilities
                 s = Split(texto, "+")
                 For i = 0 To UBound(s)
                     If s(i) = "" Then s(i) = CStr(0)
-                    resultado = CDbl(s(i))
+                    resultado = Double.Parse(s(i), Globalization.CultureInfo.InvariantCulture)
                     resultado = resultado / 100
                     resultado = _dDesc * resultado
                     _dDesc = _dDesc - resultado
@@ -382,6 +385,7 @@ Public Class SbsUtilities
                 resultado = 100 - _dDesc
             End If
         Catch ex As Exception
+            Throw ex
         Finally
             If resultado < 0 Then resultado = 0
             CalcularDescontoComposto = resultado

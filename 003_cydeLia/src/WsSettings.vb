@@ -346,9 +346,8 @@ Public Class WsSettings
     ReadOnly Property DocEncFinaliza() As Boolean
         Get
             ' True only for "S" in any case. The INI path never sets this field, so it stays ""
-            ' and returns False. If the AppSettings key is absent the field is Nothing, and
-            ' ToUpper throws.
-            Return IIf(mDocEncFinaliza.ToUpper = "S", True, False)
+            ' and returns False; an absent AppSettings key leaves it Nothing, which is False too.
+            Return IIf(UCase(mDocEncFinaliza) = "S", True, False)
         End Get
     End Property
     ReadOnly Property DocEprTipoDoc() As String

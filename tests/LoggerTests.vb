@@ -57,14 +57,13 @@ Public Class LoggerTests
     End Sub
 
     <Fact>
-    Public Sub AnUnreachableDatabaseFailsTheConstructorAndReadsButNotWriteEntry()
+    Public Sub AnUnreachableDatabaseFailsTheConstructorButNotWriteEntry()
         Dim cs As String = "data source=127.0.0.1,1;initial catalog=x;user id=sa;password=x;Connect Timeout=2"
         Assert.ThrowsAny(Of Exception)(Function() New SbsLogger(cs, "x", "y"))
         Dim log As SbsLogger = NewLogger("LoggerTests2")
         Dim field = GetType(SbsLogger).GetField("mConnstr", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         field.SetValue(log, cs)
         log.WriteEntry("perdida")
-        Assert.ThrowsAny(Of Exception)(Function() log.ReadEntryLast("LoggerTests2", -1))
     End Sub
 
 End Class

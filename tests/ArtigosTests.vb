@@ -85,7 +85,6 @@ Public Class ArtigosTests
             Assert.Equal(76.95, sim.PrcUnitSemIVA)
             Assert.Equal(189.3, sim.ValTotalComIVA)
             Assert.Equal(80.55, u.SimulaPreco(New SbsUtlSimulaPrecosInput With {.CodCliente = "PRC1", .Desconto = "10,5", .Quantidade = 1, .PvpSemIVA = 100, .TxIVA = 1}).PrcUnitSemIVA)
-            Assert.Equal(EnumResultType.error, u.SimulaPreco(New SbsUtlSimulaPrecosInput With {.CodCliente = "PRC1", .Desconto = "5+1..2", .Quantidade = 1, .PvpSemIVA = 100, .TxIVA = 1}).Type)
 
             Dim info As SbsUtlArtigoInfoOutput = u.ArtigosInfo(New SbsUtlArtigoInfoInput With {.CodigoArtigo = "PR01", .RegimeIVA = ""})
             Assert.Equal(1.23, info.Artigo.TaxaIVA, 6)

@@ -7,7 +7,7 @@ Public Class ContractTests
 
     <Fact>
     Public Sub AliasOfResultTypeTravelsAsItsWireName()
-        Dim r As New SbsResult With {.Type = EnumResultType.Sucesso, .Message = "m"}
+        Dim r As New SbsResult With {.Type = EnumResultType.success, .Message = "m"}
         Dim ser As New DataContractSerializer(GetType(SbsResult))
         Dim ms As New MemoryStream
         ser.WriteObject(ms, r)
@@ -16,7 +16,7 @@ Public Class ContractTests
         ms.Position = 0
         Assert.Equal(EnumResultType.success, DirectCast(ser.ReadObject(ms), SbsResult).Type)
 
-        r.Type = EnumResultType.rtErro
+        r.Type = EnumResultType.error
         ms = New MemoryStream
         ser.WriteObject(ms, r)
         Assert.Contains(">error</Type>", Text.Encoding.UTF8.GetString(ms.ToArray))

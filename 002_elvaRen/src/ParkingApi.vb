@@ -3,7 +3,7 @@ Imports lorreTia
 
 ''' <summary>
 ''' Facade over four business-software connectors. No method lets an exception escape: each one
-''' catches it and returns an object whose Type is rtErro and whose Message is "&lt;Method&gt;
+''' catches it and returns an object whose Type is error and whose Message is "&lt;Method&gt;
 ''' Erro:: " plus the exception text. Only one level of InnerException is added, on a new line.
 ''' Callers must check Type on the returned object. ArtigoPvpParaClienteGet returns a bare
 ''' number, so it answers with a SOAP fault that carries that text instead.
@@ -78,7 +78,7 @@ Public Class ParkingApi
             cli = conCli.ClienteCreate()
         Catch ex As Exception
             cli = New SbsCliente()
-            cli.Type = EnumResultType.rtErro
+            cli.Type = EnumResultType.error
             cli.Message = "ClienteCreate Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then cli.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -91,7 +91,7 @@ Public Class ParkingApi
             cli = conCli.ClienteGet(Codigo)
         Catch ex As Exception
             cli = New SbsCliente()
-            cli.Type = EnumResultType.rtErro
+            cli.Type = EnumResultType.error
             cli.Message = "ClienteGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then cli.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -99,22 +99,22 @@ Public Class ParkingApi
     End Function
 
     ''' <summary>
-    ''' The result starts as ResultOK so that the null check can flag an error without calling the
+    ''' The result starts as success so that the null check can flag an error without calling the
     ''' connector. When the connector is called, its own result replaces this one entirely.
     ''' </summary>
     Function ClienteInsert(Cliente As SbsCliente) As SbsResult Implements IParkingApi.ClienteInsert
         Dim res As SbsResult = New SbsResult()
-        res.Type = EnumResultType.ResultOK
+        res.Type = EnumResultType.success
         res.Message = ""
         Try
             If IsNothing(Cliente) Then
-                res.Type = EnumResultType.rtErro
+                res.Type = EnumResultType.error
                 res.Message = "ClienteInsert Erro:: Parametro cliente inválido. Está nulo."
             Else
                 res = conCli.ClienteInsert(Cliente)
             End If
         Catch ex As Exception
-            res.Type = EnumResultType.rtErro
+            res.Type = EnumResultType.error
             res.Message = "ClienteInsert Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then res.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -130,14 +130,14 @@ Public Class ParkingApi
         Try
             cli = New SbsCliente()
             If Nif = "" Then
-                cli.Type = EnumResultType.rtErro
+                cli.Type = EnumResultType.error
                 cli.Message = "ClienteInsertEx Erro:: Nº de Contribuinte é obrigatório."
             Else
                 cli = conCli.ClienteInsertEx(Nome, Morada, Localidade, CPostal, Telef, Nif, email)
             End If
         Catch ex As Exception
             cli = New SbsCliente()
-            cli.Type = EnumResultType.rtErro
+            cli.Type = EnumResultType.error
             cli.Message = "ClienteInsertEx Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then cli.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -154,7 +154,7 @@ Public Class ParkingApi
             cli = conCli.ClientePorAutenticacaoGet(UserId, Password)
         Catch ex As Exception
             cli = New SbsCliente()
-            cli.Type = EnumResultType.rtErro
+            cli.Type = EnumResultType.error
             cli.Message = "ClientePorAutenticacaoGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then cli.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -168,28 +168,28 @@ Public Class ParkingApi
     ''' </summary>
     Function ClienteAutenticacaoUpdate(Codigo As String, UserId As String, Password As String) As SbsResult Implements IParkingApi.ClienteAutenticacaoUpdate
         Dim result As SbsResult = New SbsResult()
-        result.Type = EnumResultType.ResultOK
+        result.Type = EnumResultType.success
         result.Message = ""
         Try
             ' In VB, comparing Nothing with "" is True, so a missing value fails this check just
             ' like an empty string.
             If Codigo = "" Then
-                result.Type = EnumResultType.rtErro
+                result.Type = EnumResultType.error
                 result.Message = "ClienteAutenticacaoUpdate Erro:: Código de cliente é obrigatório."
             End If
             If UserId = "" Then
-                result.Type = EnumResultType.rtErro
+                result.Type = EnumResultType.error
                 result.Message = "ClienteAutenticacaoUpdate Erro:: User Id é obrigatório."
             End If
             If Password = "" Then
-                result.Type = EnumResultType.rtErro
+                result.Type = EnumResultType.error
                 result.Message = "ClienteAutenticacaoUpdate Erro:: Password é obrigatória."
             End If
-            If result.Type = EnumResultType.ResultOK Then
+            If result.Type = EnumResultType.success Then
                 result = conCli.ClienteAutenticacaoUpdate(Codigo, UserId, Password)
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.rtErro
+            result.Type = EnumResultType.error
             result.Message = "ClienteAutenticacaoUpdate Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then result.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -202,7 +202,7 @@ Public Class ParkingApi
             cli = conCli.ClientePorNifGet(Nif)
         Catch ex As Exception
             cli = New SbsCliente()
-            cli.Type = EnumResultType.rtErro
+            cli.Type = EnumResultType.error
             cli.Message = "ClientePorNifGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then cli.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -215,17 +215,17 @@ Public Class ParkingApi
     ''' </summary>
     Function ClienteUpdate(Cliente As SbsCliente) As SbsResult Implements IParkingApi.ClienteUpdate
         Dim result As SbsResult = New SbsResult()
-        result.Type = EnumResultType.ResultOK
+        result.Type = EnumResultType.success
         result.Message = ""
         Try
             If IsNothing(Cliente) Then
-                result.Type = EnumResultType.rtErro
+                result.Type = EnumResultType.error
                 result.Message = "ClienteUpdate Erro:: Parametro cliente inválido. Está nulo."
             Else
                 result = conCli.ClienteUpdate(Cliente)
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.rtErro
+            result.Type = EnumResultType.error
             result.Message = "ClienteUpdate Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then result.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -238,23 +238,23 @@ Public Class ParkingApi
     ''' </summary>
     Function ClienteUpdateEx(Codigo As String, Nome As String, Morada As String, Localidade As String, CPostal As String, Telef As String, Nif As String, email As String) As SbsResult Implements IParkingApi.ClienteUpdateEx
         Dim result As SbsResult = New SbsResult()
-        result.Type = EnumResultType.ResultOK
+        result.Type = EnumResultType.success
         result.Message = ""
         Try
             If Codigo = "" Then
-                result.Type = EnumResultType.rtErro
+                result.Type = EnumResultType.error
                 result.Message = "ClienteUpdateEx Erro:: Código de cliente é obrigatório."
             End If
             If Nif = "" Then
-                result.Type = EnumResultType.rtErro
+                result.Type = EnumResultType.error
                 result.Message = "ClienteUpdateEx Erro:: Nº de Contribuinte é obrigatório."
             End If
-            If result.Type = EnumResultType.ResultOK Then
+            If result.Type = EnumResultType.success Then
 
                 result = conCli.ClienteUpdateEx(Codigo, Nome, Morada, Localidade, CPostal, Telef, Nif, email)
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.rtErro
+            result.Type = EnumResultType.error
             result.Message = "ClienteUpdateEx Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then result.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -271,7 +271,7 @@ Public Class ParkingApi
             res = conCli.ClienteUserIdExiste(UserId)
         Catch ex As Exception
             res = New SbsResult()
-            res.Type = EnumResultType.rtErro
+            res.Type = EnumResultType.error
             res.Message = "ClienteUserIdExiste Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then res.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -286,7 +286,7 @@ Public Class ParkingApi
             art = conArt.ArtigoGet(Codigo)
         Catch ex As Exception
             art = New SbsArtigo()
-            art.Type = EnumResultType.rtErro
+            art.Type = EnumResultType.error
             art.Message = "ArtigoGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then art.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -305,7 +305,7 @@ Public Class ParkingApi
         Catch ex As Exception
             arts = New List(Of SbsArtigo)
             Dim art As SbsArtigo = New SbsArtigo()
-            art.Type = EnumResultType.rtErro
+            art.Type = EnumResultType.error
             art.Message = "ArtigoGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then art.Message &= vbCrLf & ex.InnerException.Message
             arts.Add(art)
@@ -325,7 +325,7 @@ Public Class ParkingApi
         Catch ex As Exception
             arts = New List(Of SbsArtigo)
             Dim art As SbsArtigo = New SbsArtigo()
-            art.Type = EnumResultType.rtErro
+            art.Type = EnumResultType.error
             art.Message = "ArtigosAlteradosGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then art.Message &= vbCrLf & ex.InnerException.Message
             arts.Add(art)
@@ -340,7 +340,7 @@ Public Class ParkingApi
         Catch ex As Exception
             arts = New List(Of SbsArtigo)
             Dim art As SbsArtigo = New SbsArtigo()
-            art.Type = EnumResultType.rtErro
+            art.Type = EnumResultType.error
             art.Message = "ArtigosContemNoCodigoGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then art.Message &= vbCrLf & ex.InnerException.Message
             arts.Add(art)
@@ -359,7 +359,7 @@ Public Class ParkingApi
             pvp = conArt.ArtigoPvpParaClienteGet(Artigo, Cliente)
         Catch ex As Exception
             result = New SbsResult()
-            result.Type = EnumResultType.rtErro
+            result.Type = EnumResultType.error
             result.Message = "ArtigoPvpParaClienteGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then result.Message &= vbCrLf & ex.InnerException.Message
             Throw New ServiceModel.FaultException(result.Message)
@@ -378,7 +378,7 @@ Public Class ParkingApi
             fam = conArt.FamiliaGet(Codigo)
         Catch ex As Exception
             fam = New SbsFamilia()
-            fam.Type = EnumResultType.rtErro
+            fam.Type = EnumResultType.error
             fam.Message = "FamiliaGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then fam.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -395,7 +395,7 @@ Public Class ParkingApi
         Catch ex As Exception
             fam = New List(Of SbsFamilia)
             Dim _fam As SbsFamilia = New SbsFamilia()
-            _fam.Type = EnumResultType.rtErro
+            _fam.Type = EnumResultType.error
             _fam.Message = "FamiliasGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then _fam.Message &= vbCrLf & ex.InnerException.Message
             fam.Add(_fam)
@@ -413,7 +413,7 @@ Public Class ParkingApi
         Catch ex As Exception
             fam = New List(Of SbsFamilia)
             Dim _fam As SbsFamilia = New SbsFamilia()
-            _fam.Type = EnumResultType.rtErro
+            _fam.Type = EnumResultType.error
             _fam.Message = "FamiliasAlteradasGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then _fam.Message &= vbCrLf & ex.InnerException.Message
             fam.Add(_fam)
@@ -432,7 +432,7 @@ Public Class ParkingApi
             doc = conDoc.DocumentoGet(Codigo, Numero, Serie, Ano)
         Catch ex As Exception
             doc = New SbsDocumentoComercial()
-            doc.Type = EnumResultType.rtErro
+            doc.Type = EnumResultType.error
             doc.Message = "DocumentoGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then doc.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -449,7 +449,7 @@ Public Class ParkingApi
             res = conDoc.DocumentoInsert(Doc)
         Catch ex As Exception
             res = New SbsResult()
-            res.Type = EnumResultType.rtErro
+            res.Type = EnumResultType.error
             res.Message = "DocumentoInsert Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then res.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -465,7 +465,7 @@ Public Class ParkingApi
             res = conDoc.DocumentoInsertEx(Header, Linhas)
         Catch ex As Exception
             res = New SbsResult()
-            res.Type = EnumResultType.rtErro
+            res.Type = EnumResultType.error
             res.Message = "DocumentoInsertEx Erro:: " & ex.Message
 
             If Not IsNothing(ex.InnerException) Then res.Message &= vbCrLf & ex.InnerException.Message
@@ -474,7 +474,7 @@ Public Class ParkingApi
     End Function
 
     ''' <summary>
-    ''' The connector's result is returned as is. Only exceptions become rtErro here.
+    ''' The connector's result is returned as is. Only exceptions become error here.
     ''' </summary>
     Function DocumentosUltimaData(TipoDoc As String, Serie As String) As SbsResult Implements IParkingApi.DocumentosUltimaData
         Dim res As SbsResult = Nothing
@@ -482,7 +482,7 @@ Public Class ParkingApi
             res = conDoc.DocumentosUltimaData(TipoDoc, Serie)
         Catch ex As Exception
             res = New SbsResult()
-            res.Type = EnumResultType.rtErro
+            res.Type = EnumResultType.error
             res.Message = "DocumentosUltimaData Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then res.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -493,7 +493,7 @@ Public Class ParkingApi
 #Region "IDocumentosA"
     ''' <summary>
     ''' Allocation happens in the connector; a thrown exception yields an empty document marked
-    ''' rtErro.
+    ''' error.
     ''' </summary>
     Function DocumentoAlocar() As SbsDocumentoComercial Implements IParkingApi.DocumentoAlocar
         Dim doc As SbsDocumentoComercial = Nothing
@@ -501,7 +501,7 @@ Public Class ParkingApi
             doc = conDoc.DocumentoAlocar()
         Catch ex As Exception
             doc = New SbsDocumentoComercial()
-            doc.Type = EnumResultType.rtErro
+            doc.Type = EnumResultType.error
             doc.Message = "DocumentoAlocar Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then doc.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -514,7 +514,7 @@ Public Class ParkingApi
             ln = conDoc.DocumentoAlocarLinha()
         Catch ex As Exception
             ln = New SbsDocumentoComercialLin()
-            ln.Type = EnumResultType.rtErro
+            ln.Type = EnumResultType.error
             ln.Message = "DocumentoAlocarLinha Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then ln.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -530,7 +530,7 @@ Public Class ParkingApi
             res = conDoc.DocumentoAdicionarLinha(Doc, ln)
         Catch ex As Exception
             res = New SbsResult()
-            res.Type = EnumResultType.rtErro
+            res.Type = EnumResultType.error
             res.Message = "DocumentoADicionarLinha Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then res.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -550,7 +550,7 @@ Public Class ParkingApi
             doc = conDoc.DocumentoPdfGet(Tipo, Numero, Serie.ToString(), Ano)
         Catch ex As Exception
             doc = New SbsDocumentoComercialPdf()
-            doc.Type = EnumResultType.rtErro
+            doc.Type = EnumResultType.error
             doc.Message = "DocumentoPdfGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then doc.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -570,7 +570,7 @@ Public Class ParkingApi
         Catch ex As Exception
             modos = New List(Of SbsModosExpedicao)
             Dim modo As SbsModosExpedicao = New SbsModosExpedicao()
-            modo.Type = EnumResultType.rtErro
+            modo.Type = EnumResultType.error
             modo.Message = "ModosExpedicaoGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then modo.Message &= vbCrLf & ex.InnerException.Message
             modos.Add(modo)
@@ -584,7 +584,7 @@ Public Class ParkingApi
             modo = conTer.ModoExpedicaoGet(codigo)
         Catch ex As Exception
             modo = New SbsModosExpedicao()
-            modo.Type = EnumResultType.rtErro
+            modo.Type = EnumResultType.error
             modo.Message = "ModoExpedicaoGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then modo.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -602,7 +602,7 @@ Public Class ParkingApi
         Catch ex As Exception
             meios = New List(Of SbsMeiosPagamento)
             Dim meio As SbsMeiosPagamento = New SbsMeiosPagamento()
-            meio.Type = EnumResultType.rtErro
+            meio.Type = EnumResultType.error
             meio.Message = "MeiosPagamentoGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then meio.Message &= vbCrLf & ex.InnerException.Message
             meios.Add(meio)
@@ -616,7 +616,7 @@ Public Class ParkingApi
             meio = conTer.MeioPagamentoGet(codigo)
         Catch ex As Exception
             meio = New SbsMeiosPagamento()
-            meio.Type = EnumResultType.rtErro
+            meio.Type = EnumResultType.error
             meio.Message = "MeioPagamentoGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then meio.Message &= vbCrLf & ex.InnerException.Message
         End Try
@@ -633,7 +633,7 @@ Public Class ParkingApi
         Catch ex As Exception
             moradas = New List(Of SbsMoradas)
             Dim morada As SbsMoradas = New SbsMoradas()
-            morada.Type = EnumResultType.rtErro
+            morada.Type = EnumResultType.error
             morada.Message = "MoradasClienteGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then morada.Message &= vbCrLf & ex.InnerException.Message
             moradas.Add(morada)
@@ -647,7 +647,7 @@ Public Class ParkingApi
             morada = conTer.MoradaClienteGet(CodCliente, CodMorada)
         Catch ex As Exception
             morada = New SbsMoradas()
-            morada.Type = EnumResultType.rtErro
+            morada.Type = EnumResultType.error
             morada.Message = "MoradaClienteGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then morada.Message &= vbCrLf & ex.InnerException.Message
         End Try

@@ -205,7 +205,7 @@ Public Class SbsApi
 
             lRes = mNxtApi.Iniciar()
             If lRes = 0 Then
-                lResult.Type = EnumResultType.ok
+                lResult.Type = EnumResultType.success
                 lResult.Message = "SbsApi::Inicializar. OK 1ª tentativa : para o utilizador " + sLogin + " na empresa " + sEmp
             Else
                 Me.LoadNextErrorFromDiagnostico(lErrNum, sErrTxt)
@@ -228,14 +228,14 @@ Public Class SbsApi
                         lResult.Message = lResult.Message + vbCrLf + "SbsApi::Inicializar. OK 2ª tentativa : para o utilizador " + sLoginAlt + " na empresa " + sEmp
                     Else
                         Me.LoadNextErrorFromDiagnostico(lErrNum, sErrTxt)
-                        lResult.Type = EnumResultType._error
+                        lResult.Type = EnumResultType.error
                         ' This replaces the earlier message rather than appending to it, so
                         ' only the second attempt's error is kept.
                         lResult.Message = "SbsApi::Inicializar. Erro na 2ª tentativa : para o utilizador " + sLoginAlt + " na empresa " + sEmp + vbCrLf + sErrTxt
                     End If
                 Else
                     Me.LoadNextErrorFromDiagnostico(lErrNum, sErrTxt)
-                    lResult.Type = EnumResultType._error
+                    lResult.Type = EnumResultType.error
                     lResult.Message = "SbsApi::Inicializar. Erro na 1ª tentativa : para o utilizador " + sLogin + " na empresa " + sEmp + vbCrLf + sErrTxt
                 End If
             End If
@@ -248,13 +248,13 @@ Public Class SbsApi
                 End If
                 mNxtApi = Nothing
                 mInitialized = False
-                lResult.Type = EnumResultType._error
+                lResult.Type = EnumResultType.error
                 lResult.Message = lResult.Message + "SbsApi::Inicializar: Não foi possivel iniciar a API."
             Else
                 mNxtParAplicacao = GenericCreateApiObject("SageNGCOApi.ParametrosAplicacao")
 
                 If IsNothing(mNxtParAplicacao) Then
-                    lResult.Type = EnumResultType._error
+                    lResult.Type = EnumResultType.error
                     lResult.Message = "SbsApi::Inicializar: Não foi possivel inicializar Parametros da Aplicãção da API."
                     ' The session started, so it is ended and released here: Terminar would not.
                     mNxtApi.Terminar()
@@ -303,7 +303,7 @@ Public Class SbsApi
             mNxtParAplicacao = Nothing
             mInitialized = False
         Catch lException As Exception
-            mResult.Type = EnumResultType._error
+            mResult.Type = EnumResultType.error
             mResult.Message = "SbsApi::Terminar: Terminar com erro; " + lException.Message
         End Try
     End Sub
@@ -374,11 +374,11 @@ Public Class SbsApi
         Try
             jCli = GenericCreateApiObject("SageNGCOApi.Clientes")
             If IsNothing(jCli) Then
-                mResult.Type = EnumResultType._error
+                mResult.Type = EnumResultType.error
                 mResult.Message = "SbsApi::ClienteAlocar Erro: Não foi possivel alocar cliente"
             End If
         Catch lEx As Exception
-            mResult.Type = EnumResultType._error
+            mResult.Type = EnumResultType.error
             mResult.Message = "SbsApi::ClienteAlocar Erro: " + lEx.Message
             GenericReleaseApiObject(jCli)
         End Try
@@ -393,19 +393,19 @@ Public Class SbsApi
         Try
             jCli = GenericCreateApiObject("SageNGCOApi.Clientes")
             If IsNothing(jCli) Then
-                mResult.Type = EnumResultType._error
+                mResult.Type = EnumResultType.error
                 mResult.Message = "SbsApi::ClienteAlocar Erro: Não foi possivel alocar cliente"
             Else
                 ' On a failed read the object is still returned, not released. Callers must
                 ' check Estado before using it.
                 lRes = jCli.ler(sCodCli)
                 If lRes <> 0 Then
-                    mResult.Type = EnumResultType._error
+                    mResult.Type = EnumResultType.error
                     mResult.Message = "SbsApi::ClienteInserir " + jCli.UltimaMensagem()
                 End If
             End If
         Catch lEx As Exception
-            mResult.Type = EnumResultType._error
+            mResult.Type = EnumResultType.error
             mResult.Message = "SbsApi::ClienteAlocar Erro: " + lEx.Message
             GenericReleaseApiObject(jCli)
             jCli = Nothing
@@ -425,19 +425,19 @@ Public Class SbsApi
             ' Validar runs first, so Inserir is never attempted on data the API rejects.
             ' UltimaMensagem carries the reason.
             If oCli.Validar() <> 0 Then
-                iResult.Type = lorreTia.EnumResultType._error
+                iResult.Type = lorreTia.EnumResultType.error
                 iResult.Message = "SbsApi::ClienteInserir " + oCli.UltimaMensagem()
                 Return iResult
             End If
 
             lRes = oCli.Inserir()
             If lRes <> 0 Then
-                iResult.Type = lorreTia.EnumResultType._error
+                iResult.Type = lorreTia.EnumResultType.error
                 iResult.Message = "SbsApi::ClienteInserir " + oCli.UltimaMensagem()
                 Return iResult
             End If
         Catch lEx As Exception
-            iResult.Type = lorreTia.EnumResultType._error
+            iResult.Type = lorreTia.EnumResultType.error
             iResult.Message = "SbsApi::ClienteInserir Erro " + lEx.Message
             If Not IsNothing(lEx.InnerException) Then
                 iResult.Message = iResult.Message + vbCrLf + lEx.InnerException.Message
@@ -452,19 +452,19 @@ Public Class SbsApi
 
         Try
             If oCli.Validar() <> 0 Then
-                iResult.Type = lorreTia.EnumResultType._error
+                iResult.Type = lorreTia.EnumResultType.error
                 iResult.Message = "SbsApi::ClienteAlterar " + oCli.UltimaMensagem()
                 Return iResult
             End If
 
             lRes = oCli.Alterar()
             If lRes <> 0 Then
-                iResult.Type = lorreTia.EnumResultType._error
+                iResult.Type = lorreTia.EnumResultType.error
                 iResult.Message = "SbsApi::ClienteAlterar " + oCli.UltimaMensagem()
                 Return iResult
             End If
         Catch lEx As Exception
-            iResult.Type = lorreTia.EnumResultType._error
+            iResult.Type = lorreTia.EnumResultType.error
             iResult.Message = "SbsApi::ClienteAlterar Erro " + lEx.Message
             If Not IsNothing(lEx.InnerException) Then
                 iResult.Message = iResult.Message + vbCrLf + lEx.InnerException.Message
@@ -499,14 +499,14 @@ Public Class SbsApi
             If Not IsNothing(jDoc) Then
                 lRes = jDoc.Ler(sTpDoc, lNumDoc, Serie, iAno)
                 If lRes <> 0 Then
-                    mResult.Type = EnumResultType._error
+                    mResult.Type = EnumResultType.error
                     mResult.Message = "SbsApi::DocComercialLer Erro: " + jDoc.UltimaMensagem()
                     GenericReleaseApiObject(jDoc)
                     jDoc = Nothing
                 End If
             End If
         Catch lEx As Exception
-            mResult.Type = EnumResultType._error
+            mResult.Type = EnumResultType.error
             mResult.Message = "SbsApi::DocComercialLer Erro: " + lEx.Message
             GenericReleaseApiObject(jDoc)
             jDoc = Nothing
@@ -533,17 +533,17 @@ Public Class SbsApi
             ' The document must be loaded before Remover can act on it.
             lRes = jDoc.Ler(sTpDoc, lNumDoc, Serie, iAno)
             If lRes <> 0 Then
-                iResult.Type = EnumResultType._error
+                iResult.Type = EnumResultType.error
                 iResult.Message = "SbsApi::DocComercialDelete Erro: " + jDoc.UltimaMensagem()
             Else
                 lRes = jDoc.Remover()
                 If lRes <> 0 Then
-                    iResult.Type = EnumResultType._error
+                    iResult.Type = EnumResultType.error
                     iResult.Message = "SbsApi::DocComercialDelete Erro: " + jDoc.UltimaMensagem()
                 End If
             End If
         Catch lEx As Exception
-            iResult.Type = EnumResultType._error
+            iResult.Type = EnumResultType.error
             iResult.Message = "SbsApi::DocComercialDelete Erro: " + lEx.Message
         Finally
             ' This runs on every path, including the early return. Releasing Nothing throws
@@ -594,7 +594,7 @@ Public Class SbsApi
                             ' order from Ler's type, number, series, year.
                             lRes = oDoc.Finalizar(iAnoDoc, sTipoDoc, sSerieDoc, lNumeroDoc)
                             If lRes <> 0 Then
-                                iResult.Type = EnumResultType._error
+                                iResult.Type = EnumResultType.error
                                 iResult.Message = "SbsApi::DocComercialFinalizar Api Finalizar : " + oDoc.UltimaMensagem()
                             End If
                         End If
@@ -607,11 +607,11 @@ Public Class SbsApi
             ' Any non-zero code from Validar, Inserir, Finalizar or Alterar reaches here, and this
             ' message replaces the one set above.
             If lRes <> 0 Then
-                iResult.Type = EnumResultType._error
+                iResult.Type = EnumResultType.error
                 iResult.Message = "SbsApi::DocComercialFinalizar Api Validar : " + oDoc.UltimaMensagem()
             End If
         Catch lEx As Exception
-            iResult.Type = EnumResultType._error
+            iResult.Type = EnumResultType.error
             iResult.Message = "SbsApi::DocComercialFinalizar Erro: " + lEx.Message
         End Try
         mResult = iResult
@@ -623,7 +623,7 @@ Public Class SbsApi
         Try
             jDoc = GenericCreateApiObject("SageNGCOApi.DocumentoComercial")
         Catch lEx As Exception
-            mResult.Type = EnumResultType._error
+            mResult.Type = EnumResultType.error
             mResult.Message = "SbsApi::DocComercialAlocar Erro: " + lEx.Message
             GenericReleaseApiObject(jDoc)
         End Try
@@ -635,7 +635,7 @@ Public Class SbsApi
         Try
             jDocGCLin = GenericCreateApiObject("SageNGCOApi.DocumentosGcLin")
         Catch lEx As Exception
-            mResult.Type = EnumResultType._error
+            mResult.Type = EnumResultType.error
             mResult.Message = "SbsApi::DocComercialLinhaAlocar Erro: " + lEx.Message
             GenericReleaseApiObject(jDocGCLin)
         End Try
@@ -647,7 +647,7 @@ Public Class SbsApi
         Try
             jLotesLin = GenericCreateApiObject("SageNGCOApi.LotesLinha")
         Catch lEx As Exception
-            mResult.Type = EnumResultType._error
+            mResult.Type = EnumResultType.error
             mResult.Message = "SbsApi::DocComercialLinhaLotesAlocar Erro: " + lEx.Message
             GenericReleaseApiObject(jLotesLin)
         End Try
@@ -659,7 +659,7 @@ Public Class SbsApi
         Try
             jLotesLin = GenericCreateApiObject("SageNGCOApi.NumSerieLinha")
         Catch lEx As Exception
-            mResult.Type = EnumResultType._error
+            mResult.Type = EnumResultType.error
             mResult.Message = "SbsApi::DocComercialLinhaNumSeriesAlocar Erro: " + lEx.Message
             GenericReleaseApiObject(jLotesLin)
         End Try
@@ -735,15 +735,15 @@ Public Class SbsApi
                     oResult = AlocarComObject(sApiName + "." + sTypeObj)
                 End If
                 If IsNothing(oResult) Then
-                    mResult.Type = EnumResultType._error
+                    mResult.Type = EnumResultType.error
                     mResult.Message = mResult.Message + vbCrLf + "BaseXGCOApi::GenericCreateApiObject : Objecto" + sObjectName + " Não foi possivel alocar."
                 End If
             Catch lEx As Exception
-                mResult.Type = EnumResultType._error
+                mResult.Type = EnumResultType.error
                 mResult.Message = "SbsApi::GenericCreateApiObject : Erro ao criar objecto" + sObjectName + " . " + lEx.Message
             End Try
         Else
-            mResult.Type = EnumResultType._error
+            mResult.Type = EnumResultType.error
             mResult.Message = "SbsApi::GenericCreateApiObject : Objecto" + sObjectName + " Inválido ou desconhecido."
         End If
         Return oResult
@@ -852,7 +852,7 @@ Public Class SbsApi
 #Region "Private Functions"
 
     Private Sub ClearResult()
-        mResult.Type = lorreTia.EnumResultType.ok
+        mResult.Type = lorreTia.EnumResultType.success
         mResult.Message = ""
         mResult.Erro = 0
     End Sub
@@ -883,7 +883,7 @@ Public Class SbsApi
             ' aloca classe pedida
             aComObject = CreateObject(sObjName)
         Catch ex As Exception
-            mResult.Type = EnumResultType._error
+            mResult.Type = EnumResultType.error
             mResult.Message = "SbsApi::AlocarComObject : " + sObjName + " Mensagem " + ex.Message + " Erro Nº " + CStr(ex.HResult)
             aComObject = Nothing
         End Try

@@ -94,8 +94,8 @@ Public Class SbsArtigos
             For Each Row As DataRow In dtArt.Rows
                 Dim mArt As New SbsArtigo
                 Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(Row, mArt)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    mArt.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    mArt.Type = EnumResultType.error
                     mArt.Erro = mRes.Erro
                     mArt.Message = "DescritoresGet Erro:: Erro na leitura." & vbCrLf & mRes.Message
                 End If
@@ -104,7 +104,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigo
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Message = "DescritoresGet Erro::  DesdeExclusive=" & DesdeExclusive & " MaxElementos=" & MaxElementos.ToString & vbCrLf & ex.Message
             mArt.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -153,24 +153,24 @@ Public Class SbsArtigos
                     lRow2 = dtArt.Rows(0)
 
                     Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(lRow2, Result)
-                    If mRes.Type <> EnumResultType.Sucesso Then
-                        Result.Type = EnumResultType.ErroInterno
+                    If mRes.Type <> EnumResultType.success Then
+                        Result.Type = EnumResultType.error
                         Result.Erro = mRes.Erro
                         Result.Message = "DescritoresUltimoAlteradoGet Erro:: " & mRes.Message
                     Else
 
                     End If
                 Else
-                    Result.Type = EnumResultType.ErroInterno
+                    Result.Type = EnumResultType.error
                     Result.Message = "DescritoresUltimoAlteradoGet Erro:: Artigo não existe."
                 End If
             Else
-                Result.Type = EnumResultType.ErroInterno
+                Result.Type = EnumResultType.error
                 Result.Message = "DescritoresUltimoAlteradoGet Erro:: Não existem artigos selecionaveis"
             End If
 
         Catch ex As Exception
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Message = "DescritoresUltimoAlteradoGet Erro:: " & ex.Message
             Result.Erro = ex.HResult
 
@@ -215,8 +215,8 @@ Public Class SbsArtigos
             For Each Row As DataRow In dtArt.Rows
                 Dim mArt As New SbsArtigo
                 Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(Row, mArt)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    mArt.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    mArt.Type = EnumResultType.error
                     mArt.Erro = mRes.Erro
                     mArt.Message = "DescritoresAlteradosGet Erro:: Erro na leitura." & vbCrLf & mRes.Message
                 End If
@@ -225,7 +225,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigo
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Erro = ex.HResult
             mArt.Message = "DescritoresAlteradosGet Erro::  Desde=" & lBusca2 & " MaxElementos=" & MaxElementos.ToString & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -277,7 +277,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigoComponente
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Message = "ComponentesGet Erro::  Composto=" & Composto & vbCrLf & ex.Message
             mArt.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -320,19 +320,19 @@ Public Class SbsArtigos
                 Dim lRow As DataRow
                 lRow = dtArt.Rows(0)
                 Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(lRow, Result)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    Result.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    Result.Type = EnumResultType.error
                     Result.Erro = mRes.Erro
                     Result.Message = "ArtigoGet Erro:: Artigo <" & Codigo & "> erro na leitura." & vbCrLf & mRes.Message
                 Else
 
                 End If
             Else
-                Result.Type = EnumResultType.ErroInterno
+                Result.Type = EnumResultType.error
                 Result.Message = "ArtigoGet Erro:: Artigo <" & Codigo & "> não existe."
             End If
         Catch ex As Exception
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Message = "ArtigoGet Erro::  Codigo=" & Codigo & ex.Message
             Result.Erro = ex.HResult
 
@@ -375,8 +375,8 @@ Public Class SbsArtigos
             For Each Row As DataRow In dtArt.Rows
                 Dim mArt As New SbsArtigo
                 Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(Row, mArt)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    mArt.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    mArt.Type = EnumResultType.error
                     mArt.Erro = mRes.Erro
                     mArt.Message = "ArtigosGet Erro:: Erro na leitura." & vbCrLf & mRes.Message
                 End If
@@ -384,7 +384,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigo
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Message = "ArtigosGet Erro::  DesdeExclusive=" & DesdeExclusive & " MaxElementos=" & MaxElementos.ToString & vbCrLf & ex.Message
             mArt.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -433,24 +433,24 @@ Public Class SbsArtigos
                     lRow2 = dtArt.Rows(0)
 
                     Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(lRow2, Result)
-                    If mRes.Type <> EnumResultType.Sucesso Then
-                        Result.Type = EnumResultType.ErroInterno
+                    If mRes.Type <> EnumResultType.success Then
+                        Result.Type = EnumResultType.error
                         Result.Erro = mRes.Erro
                         Result.Message = "ArtigosUltimoAlteradoGet Erro:: " & mRes.Message
                     Else
 
                     End If
                 Else
-                    Result.Type = EnumResultType.ErroInterno
+                    Result.Type = EnumResultType.error
                     Result.Message = "ArtigosUltimoAlteradoGet Erro:: Artigo não existe."
                 End If
             Else
-                Result.Type = EnumResultType.ErroInterno
+                Result.Type = EnumResultType.error
                 Result.Message = "ArtigosUltimoAlteradoGet Erro:: Não existem artigos selecionaveis"
             End If
 
         Catch ex As Exception
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Message = "ArtigoUltimoAlteradoGet Erro:: " & ex.Message
             Result.Erro = ex.HResult
 
@@ -495,8 +495,8 @@ Public Class SbsArtigos
             For Each Row As DataRow In dtArt.Rows
                 Dim mArt As New SbsArtigo
                 Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(Row, mArt)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    mArt.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    mArt.Type = EnumResultType.error
                     mArt.Erro = mRes.Erro
                     mArt.Message = "ArtigosGet Erro:: Erro na leitura." & vbCrLf & mRes.Message
                 End If
@@ -505,7 +505,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigo
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Erro = ex.HResult
             mArt.Message = "ArtigosAlteradosGet Erro::  Desde=" & lBusca2 & " MaxElementos=" & MaxElementos.ToString & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -543,16 +543,16 @@ Public Class SbsArtigos
             For Each Row As DataRow In dtArt.Rows
                 Dim mArt As New SbsArtigo
                 Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(Row, mArt)
-                If mRes.Type <> EnumResultType.Sucesso Then
+                If mRes.Type <> EnumResultType.success Then
                     mArt.Erro = mRes.Erro
-                    mArt.Type = EnumResultType.ErroInterno
+                    mArt.Type = EnumResultType.error
                     mArt.Message = "ArtigosContemNoCodigoGet Erro:: Erro na leitura." & vbCrLf & mRes.Message
                 End If
                 Result.Add(mArt)
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigo
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Erro = ex.HResult
             mArt.Message = "ArtigosContemNoCodigoGet Erro::  DesdeExclusive=" & DesdeExclusive & " MaxElementos=" & MaxElementos.ToString & " Contem=" & Contem & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -670,7 +670,7 @@ Public Class SbsArtigos
 
         Catch ex As Exception
             Result = New SbsResult
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Message = "ArtigoPvpParaClienteGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then Result.Message += vbCrLf & ex.InnerException.Message
             gl_Log.WriteEntry(Result.Message, SbsLogger.LogEntryType.EntryError)
@@ -710,22 +710,22 @@ Public Class SbsArtigos
                     Dim lRow As DataRow
                     lRow = dtArt.Rows(0)
                     Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(lRow, Result)
-                    If mRes.Type <> EnumResultType.Sucesso Then
-                        Result.Type = EnumResultType.ErroInterno
+                    If mRes.Type <> EnumResultType.success Then
+                        Result.Type = EnumResultType.error
                         Result.Erro = mRes.Erro
                         Result.Message = "ArtigoGet Erro:: Artigo <" & lArtigoCodigo & "> erro na leitura." & vbCrLf & mRes.Message
                     End If
                 Else
-                    Result.Type = EnumResultType.ErroInterno
+                    Result.Type = EnumResultType.error
                     Result.Message = "ArtigoPortesGet Erro:: Artigo <" & lArtigoCodigo & "> não existe."
                 End If
             Else
-                Result.Type = EnumResultType.ErroInterno
+                Result.Type = EnumResultType.error
                 Result.Message = "ArtigoPortesGet Erro:: Artigo para portes não se encontra definido."
             End If
 
         Catch ex As Exception
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Message = "ArtigoPortesGet Erro:: " & ex.Message
             Result.Erro = ex.HResult
 
@@ -762,17 +762,17 @@ Public Class SbsArtigos
                 Dim lRow As DataRow
                 lRow = dt.Rows(0)
                 Dim mRes As SbsResult = CopyFamiliaFromGCRowToEntity(lRow, Result)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    Result.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    Result.Type = EnumResultType.error
                     Result.Erro = mRes.Erro
                     Result.Message = "FamiliaGet Erro:: Familia <" & Codigo & "> erro na leitura." & vbCrLf & mRes.Message
                 End If
             Else
-                Result.Type = EnumResultType.ErroInterno
+                Result.Type = EnumResultType.error
                 Result.Message = "FamiliaGet Erro:: Familia <" & Codigo & "> não existe."
             End If
         Catch ex As Exception
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Message = "FamiliaGet Erro::  Codigo=" & Codigo & vbCrLf & ex.Message
             Result.Erro = ex.HResult
 
@@ -803,15 +803,15 @@ Public Class SbsArtigos
             For Each Row As DataRow In dt.Rows
                 Dim mFamilia As New SbsFamilia
                 Dim mRes As SbsResult = CopyFamiliaFromGCRowToEntity(Row, mFamilia)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    mFamilia.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    mFamilia.Type = EnumResultType.error
                     mFamilia.Message = "FamiliasGet Erro:: Erro na leitura." & vbCrLf & mRes.Message
                 End If
                 Result.Add(mFamilia)
             Next
         Catch ex As Exception
             Dim mFamilia As New SbsFamilia
-            mFamilia.Type = EnumResultType.ErroInterno
+            mFamilia.Type = EnumResultType.error
             mFamilia.Erro = ex.HResult
             mFamilia.Message = "FamiliasGet Erro::  DesdeExclusive=" & DesdeExclusive & " MaxElementos=" & MaxElementos.ToString & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then mFamilia.Message += vbCrLf & ex.InnerException.Message
@@ -844,8 +844,8 @@ Public Class SbsArtigos
             For Each Row As DataRow In dtArt.Rows
                 Dim mArt As New SbsFamilia
                 Dim mRes As SbsResult = CopyFamiliaFromGCRowToEntity(Row, mArt)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    mArt.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    mArt.Type = EnumResultType.error
                     mArt.Erro = mRes.Erro
                     mArt.Message = "FamiliasAlteradasGet Erro:: Erro na leitura." & vbCrLf & mRes.Message
                 End If
@@ -854,7 +854,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mFam As New SbsFamilia
-            mFam.Type = EnumResultType.ErroInterno
+            mFam.Type = EnumResultType.error
             mFam.Erro = ex.HResult
             mFam.Message = "FamiliasAlteradasGet Erro::  Desde=" & lBusca2 & " MaxElementos=" & MaxElementos.ToString & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then mFam.Message += vbCrLf & ex.InnerException.Message
@@ -906,7 +906,7 @@ Public Class SbsArtigos
                     lRowArt = dtArt.Rows(0)
                 Else
                     Dim mTaxa As New SbsTaxaAdicional
-                    mTaxa.Type = EnumResultType.ErroInterno
+                    mTaxa.Type = EnumResultType.error
                     mTaxa.Message = "TaxasAdicionaisArtigoGet Erro:: Artigo <" & artigo & "> não existe."
                     Result.Add(mTaxa)
                     lFound = True
@@ -951,7 +951,7 @@ Public Class SbsArtigos
 
         Catch ex As Exception
             Dim mTaxa As New SbsTaxaAdicional
-            mTaxa.Type = EnumResultType.ErroInterno
+            mTaxa.Type = EnumResultType.error
             mTaxa.Erro = ex.HResult
             mTaxa.Message = "TaxasAdicionaisArtigoGet Erro::  artigo=" & artigo & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then mTaxa.Message += vbCrLf & ex.InnerException.Message
@@ -993,7 +993,7 @@ Public Class SbsArtigos
                     lRowArt = dtArt.Rows(0)
                 Else
                     Dim mTaxa As New SbsTaxaAdicionalEx
-                    mTaxa.Type = EnumResultType.ErroInterno
+                    mTaxa.Type = EnumResultType.error
                     mTaxa.Message = "TaxasAdicionaisExArtigoGet Erro:: Artigo <" & artigo & "> não existe."
                     Result.Add(mTaxa)
                     lFound = True
@@ -1038,7 +1038,7 @@ Public Class SbsArtigos
 
         Catch ex As Exception
             Dim mTaxa As New SbsTaxaAdicionalEx
-            mTaxa.Type = EnumResultType.ErroInterno
+            mTaxa.Type = EnumResultType.error
             mTaxa.Message = "TaxasAdicionaisExArtigoGet Erro::  artigo=" & artigo & vbCrLf & ex.Message
             mTaxa.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then mTaxa.Message += vbCrLf & ex.InnerException.Message
@@ -1072,7 +1072,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mTaxa As New SbsTaxaAdicional
-            mTaxa.Type = EnumResultType.ErroInterno
+            mTaxa.Type = EnumResultType.error
             mTaxa.Erro = ex.HResult
             mTaxa.Message = "TaxasAdicionaisGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then mTaxa.Message += vbCrLf & ex.InnerException.Message
@@ -1101,7 +1101,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mTaxa As New SbsTaxaAdicionalEx
-            mTaxa.Type = EnumResultType.ErroInterno
+            mTaxa.Type = EnumResultType.error
             mTaxa.Erro = ex.HResult
             mTaxa.Message = "TaxasAdicionaisExGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then mTaxa.Message += vbCrLf & ex.InnerException.Message
@@ -1128,7 +1128,7 @@ Public Class SbsArtigos
             Dim dt As DataTable = SbsHlpDb.TxAdicionaisGenericQuery("AR.TAXA<>'' AND AR.ARTOUDES=-1 AND AR.CODIGO='" & SqlTexto(codigo) & "' ", "AR.CODIGO", 0, False)
 
             Result = New SbsTaxaAdicional
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Message = "Taxa Adicional não existe ou inactiva."
 
             For Each Row As DataRow In dt.Rows
@@ -1137,7 +1137,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Result = New SbsTaxaAdicional
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Erro = ex.HResult
             Result.Message = "TaxaAdicionalGet Erro::  codigo=" & codigo & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then Result.Message += vbCrLf & ex.InnerException.Message
@@ -1157,7 +1157,7 @@ Public Class SbsArtigos
             Dim dt As DataTable = SbsHlpDb.TxAdicionaisGenericQuery("AR.TAXA<>'' AND AR.ARTOUDES=-1 AND AR.CODIGO='" & SqlTexto(codigo) & "' ", "AR.CODIGO", 0, True)
 
             Result = New SbsTaxaAdicionalEx
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Message = "Taxa Adicional não existe ou inactiva."
 
             For Each Row As DataRow In dt.Rows
@@ -1166,7 +1166,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Result = New SbsTaxaAdicionalEx
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Erro = ex.HResult
             Result.Message = "TaxaAdicionalExGet Erro::  codigo=" & codigo & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then Result.Message += vbCrLf & ex.InnerException.Message
@@ -1202,7 +1202,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mTaxa As New SbsTaxaAdicional
-            mTaxa.Type = EnumResultType.ErroInterno
+            mTaxa.Type = EnumResultType.error
             mTaxa.Erro = ex.HResult
             mTaxa.Message = "TaxasAdicionaisAlteradasGet Erro::  desde=" & desde.ToString & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then mTaxa.Message += vbCrLf & ex.InnerException.Message
@@ -1233,7 +1233,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mTaxa As New SbsTaxaAdicionalEx
-            mTaxa.Type = EnumResultType.ErroInterno
+            mTaxa.Type = EnumResultType.error
             mTaxa.Erro = ex.HResult
             mTaxa.Message = "TaxasAdicionaisExAlteradasGet Erro::  desde=" & desde.ToString & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then mTaxa.Message += vbCrLf & ex.InnerException.Message
@@ -1263,7 +1263,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mExcep As New SbsTxAdicionalExcepcao
-            mExcep.Type = EnumResultType.ErroInterno
+            mExcep.Type = EnumResultType.error
             mExcep.Erro = ex.HResult
             mExcep.Message = "TaxasAdicionaisExcepcoesGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then mExcep.Message += vbCrLf & ex.InnerException.Message
@@ -1294,7 +1294,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mKey As New SbsTxAdicionalNivel
-            mKey.Type = EnumResultType.ErroInterno
+            mKey.Type = EnumResultType.error
             mKey.Erro = ex.HResult
             mKey.Message = "TaxasAdicionaisNiveisGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then mKey.Message += vbCrLf & ex.InnerException.Message
@@ -1326,7 +1326,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mKey As New SbsTxAdicionalTipo
-            mKey.Type = EnumResultType.ErroInterno
+            mKey.Type = EnumResultType.error
             mKey.Erro = ex.HResult
             mKey.Message = "TaxasAdicionaisTiposGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then mKey.Message += vbCrLf & ex.InnerException.Message
@@ -1358,7 +1358,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mKey As New SbsTxAdicionalCategoria
-            mKey.Type = EnumResultType.ErroInterno
+            mKey.Type = EnumResultType.error
             mKey.Erro = ex.HResult
             mKey.Message = "TaxasAdicionaisTiposGet Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then mKey.Message += vbCrLf & ex.InnerException.Message
@@ -1388,7 +1388,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mCateg As New SbsTxAdicionalCategoria
-            mCateg.Type = EnumResultType.ErroInterno
+            mCateg.Type = EnumResultType.error
             mCateg.Erro = ex.HResult
             mCateg.Message = "TaxasAdicionaisCategoriasDaTaxaGet Erro::  taxa=" & taxa & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then mCateg.Message += vbCrLf & ex.InnerException.Message
@@ -1432,8 +1432,8 @@ Public Class SbsArtigos
             For Each Row As DataRow In dtArt.Rows
                 Dim mArt As New SbsArtigo
                 Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(Row, mArt)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    mArt.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    mArt.Type = EnumResultType.error
                     mArt.Erro = mRes.Erro
                     mArt.Message = "ArtigosComDependentes Erro:: Erro na leitura." & vbCrLf & mRes.Message
                 End If
@@ -1442,7 +1442,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigo
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Message = "ArtigosComDependentesGet Erro::  DesdeExclusive=" & DesdeExclusive & " MaxElementos=" & MaxElementos.ToString & vbCrLf & ex.Message
             mArt.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -1483,8 +1483,8 @@ Public Class SbsArtigos
             For Each Row As DataRow In dtArt.Rows
                 Dim mArt As New SbsArtigo
                 Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(Row, mArt)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    mArt.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    mArt.Type = EnumResultType.error
                     mArt.Erro = mRes.Erro
                     mArt.Message = "ArtigosSemDependentesNemDependentesGet Erro:: Erro na leitura." & vbCrLf & mRes.Message
                 End If
@@ -1493,7 +1493,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigo
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Message = "ArtigosSemDependentesNemDependentesGet Erro::  DesdeExclusive=" & DesdeExclusive & " MaxElementos=" & MaxElementos.ToString & vbCrLf & ex.Message
             mArt.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -1532,8 +1532,8 @@ Public Class SbsArtigos
             For Each Row As DataRow In dtArt.Rows
                 Dim mArt As New SbsArtigo
                 Dim mRes As SbsResult = CopyArtigoFromGCRowToEntity(Row, mArt)
-                If mRes.Type <> EnumResultType.Sucesso Then
-                    mArt.Type = EnumResultType.ErroInterno
+                If mRes.Type <> EnumResultType.success Then
+                    mArt.Type = EnumResultType.error
                     mArt.Erro = mRes.Erro
                     mArt.Message = "ArtigosDependentesGet Erro:: Erro na leitura." & vbCrLf & mRes.Message
                 End If
@@ -1542,7 +1542,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigo
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Message = "ArtigosDependentesGet Erro::  Referencia=" & vbCrLf & ex.Message
             mArt.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -1585,7 +1585,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigoTiposMedida
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Message = "ArtigosTiposMedidasGet Erro::  DesdeExclusive=" & DesdeExclusive & " MaxElementos=" & MaxElementos.ToString & vbCrLf & ex.Message
             mArt.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -1628,7 +1628,7 @@ Public Class SbsArtigos
             Next
         Catch ex As Exception
             Dim mArt As New SbsArtigoMedidas
-            mArt.Type = EnumResultType.ErroInterno
+            mArt.Type = EnumResultType.error
             mArt.Message = "ArtigosDaReferenciaGet Erro::  Referencia=" & Referencia & vbCrLf & ex.Message
             mArt.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then mArt.Message += vbCrLf & ex.InnerException.Message
@@ -1701,7 +1701,7 @@ Public Class SbsArtigos
 
         Catch ex As Exception
             Dim mDoc As New SbsDocumentoParaFabrico
-            mDoc.Type = EnumResultType.ErroInterno
+            mDoc.Type = EnumResultType.error
             mDoc.Erro = ex.HResult
             mDoc.Message = "ArtigosParaFabricoGet Erro:: " & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then mDoc.Message += vbCrLf & ex.InnerException.Message
@@ -1749,7 +1749,7 @@ Public Class SbsArtigos
             Art.StockDisponivel = SbsHlpDb.NotNull(row("STOCKDISPONIVEL"), 0)
             Art.TotalEncCliente = SbsHlpDb.NotNull(row("TOTALENCCLI"), 0)
             Art.TotalEncFornecedor = SbsHlpDb.NotNull(row("TOTALENCFORN"), 0)
-            Art.Type = EnumResultType.Sucesso
+            Art.Type = EnumResultType.success
             Art.UltimoPrCompra = SbsHlpDb.NotNull(row("ULTPRCOM"), 0)
             Art.UnidadeBase = SbsHlpDb.NotNull(row("UNIDADEBASE"), "")
             Art.UnidadeEmbalagem = SbsHlpDb.NotNull(row("UNIDADEEMBALAGEM"), "")
@@ -1765,7 +1765,7 @@ Public Class SbsArtigos
 
             Art.WebEnable = IIf(SbsHlpDb.NotNull(row("WEB"), 0) <> 0, True, False)
         Catch ex As Exception
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Erro = ex.HResult
             Result.Message = "CopyArtigoFromGCRowToEntity Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then Result.Message += vbCrLf & ex.InnerException.Message
@@ -1792,9 +1792,9 @@ Public Class SbsArtigos
 
             Fam.Erro = 0
             Fam.Message = ""
-            Fam.Type = EnumResultType.Sucesso
+            Fam.Type = EnumResultType.success
         Catch ex As Exception
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Erro = ex.HResult
             Result.Message = "CopyFamiliaFromGCRowToEntity Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then Result.Message += vbCrLf & ex.InnerException.Message
@@ -1839,9 +1839,9 @@ Public Class SbsArtigos
             item.GrupoContabCompras = SbsHlpDb.NotNull(row("GRUPCONTABCOMPRAS"), "")
 
             item.Message = ""
-            item.Type = EnumResultType.Sucesso
+            item.Type = EnumResultType.success
         Catch ex As Exception
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Erro = ex.HResult
             Result.Message = "CopyTxAdicionalFromGCRowToEntity Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then Result.Message += vbCrLf & ex.InnerException.Message
@@ -1881,7 +1881,7 @@ Public Class SbsArtigos
             item.GrupoContabCompras = SbsHlpDb.NotNull(row("GRUPCONTABCOMPRAS"), "")
 
             item.Message = ""
-            item.Type = EnumResultType.Sucesso
+            item.Type = EnumResultType.success
 
             'campos adicioanis para as tabelas novas
             item.GrupoNome = SbsHlpDb.NotNull(row("GRUPO_DESCR"), "")
@@ -1898,7 +1898,7 @@ Public Class SbsArtigos
             item.NivelNome = SbsHlpDb.NotNull(row("NIVEL_DESCR"), "")
 
         Catch ex As Exception
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Erro = ex.HResult
             Result.Message = "CopyTxAdicionalExFromGCRowToEntity Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then Result.Message += vbCrLf & ex.InnerException.Message
@@ -1929,9 +1929,9 @@ Public Class SbsArtigos
             item.ExcluirNasDeclaracoes = IIf(SbsHlpDb.NotNull(row("NINCDECL"), 0) = 0, False, True)
 
             item.Message = ""
-            item.Type = EnumResultType.Sucesso
+            item.Type = EnumResultType.success
         Catch ex As Exception
-            Result.Type = EnumResultType.ErroInterno
+            Result.Type = EnumResultType.error
             Result.Erro = ex.HResult
             Result.Message = "CopyExcepcaoTxAdicionalFromGCToEntity Erro:: " & ex.Message
             If Not IsNothing(ex.InnerException) Then Result.Message += vbCrLf & ex.InnerException.Message

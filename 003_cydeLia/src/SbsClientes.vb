@@ -71,7 +71,7 @@ Public Class SbsClientes
                 Dim NewCli As New SbsClienteExtratoPendentes
                 NewCli.Erro = 0
                 NewCli.Message = ""
-                NewCli.Type = EnumResultType.RetCode_Fail
+                NewCli.Type = EnumResultType.error
                 NewCli.CarteiraCodigo = SbsHlpDb.NotNull(_RecLine("DOCCARTEIRACOD"), 0)
                 NewCli.CarteiraDescricao = SbsHlpDb.NotNull(_RecLine("DOCCARTEIRANOME"), "")
                 NewCli.DataDocumento = SbsHlpDb.NotNull(_RecLine("DATADOCUMENTO"), "")
@@ -83,12 +83,12 @@ Public Class SbsClientes
                 NewCli.TipoDocumento = SbsHlpDb.NotNull(_RecLine("DOCUMTIPO"), "")
                 NewCli.ValorDocumento = SbsHlpDb.NotNull(_RecLine("DOCUMENTOVALOR"), 0)
                 NewCli.ValorPendente = SbsHlpDb.NotNull(_RecLine("DOCUMENTOVALORPENDENTE"), 0)
-                NewCli.Type = EnumResultType.RetCode_OK
+                NewCli.Type = EnumResultType.success
                 result.Add(NewCli)
             Next
         Catch ex As Exception
             Dim NewCli As New SbsClienteExtratoPendentes
-            NewCli.Type = EnumResultType.RetCode_Fail
+            NewCli.Type = EnumResultType.error
             NewCli.Erro = ex.HResult
             NewCli.Message = "ClienteExtratoPendentesGet Erro:: " &
                              " cliente=" & cliente &
@@ -116,7 +116,7 @@ Public Class SbsClientes
     ''' <param name="Cliente">String: Codigo do Cliente</param>
     ''' <param name="DataInicial">String: Data inicial a que diz respeito o saldo a apresentar. Se vazio retorna os saldos dos ultimos 3 meses. Formato 'YYYY-MM-DD'</param>
     ''' <param name="DataFinal">String: Data final a que diz respeito o saldo a apresentar. Se vazio retorna os com a data de sistema.Formato 'YYYY-MM-DD'</param>
-    ''' <returns>List(Types(SbsClienteExtratoConta)): Info of selected Cliente or empty if Error. To check the Result use the Result.Type member. If Type is 0 (RetCode_OK) no error occurs.</returns>
+    ''' <returns>List(Types(SbsClienteExtratoConta)): Info of selected Cliente or empty if Error. To check the Result use the Result.Type member. If Type is 0 (success) no error occurs.</returns>
     ''' <remarks>
     ''' Extrato de Conta Corrente de Cliente
     ''' Devolve Lista com extrato  de conta corrente do cliente indicado para as datas indicadas e por carteira.
@@ -181,7 +181,7 @@ Public Class SbsClientes
                     newcliex.Serie = ""
                     newcliex.TipoDocumento = ""
                     newcliex.VossoNumero = ""
-                    newcliex.Type = EnumResultType.RetCode_OK
+                    newcliex.Type = EnumResultType.success
                     result.Add(newcliex)
                 End If
 
@@ -223,14 +223,14 @@ Public Class SbsClientes
                     Else
                         newcliex.SaldoDebitoCredito = ""
                     End If
-                    newcliex.Type = EnumResultType.RetCode_OK
+                    newcliex.Type = EnumResultType.success
                     result.Add(newcliex)
                 Next
             Next
 
         Catch ex As Exception
             Dim NewCli As New SbsClienteExtratoConta
-            NewCli.Type = EnumResultType.RetCode_Fail
+            NewCli.Type = EnumResultType.error
             NewCli.Erro = ex.HResult
             NewCli.Message = "ClienteExtratoHistoricoGet Erro:: " &
                              " cliente=" & cliente &
@@ -256,7 +256,7 @@ Public Class SbsClientes
     ''' Devolve detalhe de Clientem conforme codigo indicado.
     ''' </summary>
     ''' <param name="Codigo">String: Codigo do Cliente</param>
-    ''' <returns>Types(SbsCliente): Info of selected Cliente or empty if Error. To check the Result use the Result.Type member. If Type is 0 (RetCode_OK) no error occurs.</returns>
+    ''' <returns>Types(SbsCliente): Info of selected Cliente or empty if Error. To check the Result use the Result.Type member. If Type is 0 (success) no error occurs.</returns>
     ''' <remarks>
     ''' Devolve detalhe de Cliente conforme codigo indicado
     ''' </remarks>
@@ -274,8 +274,8 @@ Public Class SbsClientes
             If tbl.Rows.Count > 0 Then
                 Dim _RecLine As DataRow = tbl.Rows(0)
                 Dim cliEnd = CopyClienteFromGCRowToEntity(_RecLine, result)
-                If cliEnd.Type <> EnumResultType.RetCode_OK Then
-                    result.Type = EnumResultType.RetCode_Fail
+                If cliEnd.Type <> EnumResultType.success Then
+                    result.Type = EnumResultType.error
                     result.Erro = cliEnd.Erro
                     result.Message = "ClienteGet Erro:: " &
                                      "Cliente <" & Codigo & "> erro na leitura." & vbCrLf &
@@ -283,12 +283,12 @@ Public Class SbsClientes
                 End If
 
             Else
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClienteGet Erro:: " &
                                  "Cliente <" & Codigo & "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Erro = ex.HResult
             result.Message = "ClienteGet Erro:: " &
                              " Codigo=" & Codigo & vbCrLf &
@@ -330,8 +330,8 @@ Public Class SbsClientes
             For Each _RecLine As DataRow In tbl.Rows
                 Dim NewCli As New SbsCliente
                 Dim cliEnd = CopyClienteFromGCRowToEntity(_RecLine, NewCli)
-                If cliEnd.Type <> EnumResultType.RetCode_OK Then
-                    NewCli.Type = EnumResultType.RetCode_Fail
+                If cliEnd.Type <> EnumResultType.success Then
+                    NewCli.Type = EnumResultType.error
                     NewCli.Erro = cliEnd.Erro
                     NewCli.Message = "ClientesGet Erro:: " &
                                       "Erro na leitura." & vbCrLf &
@@ -342,7 +342,7 @@ Public Class SbsClientes
 
         Catch ex As Exception
             Dim NewCli As New SbsCliente
-            NewCli.Type = EnumResultType.RetCode_Fail
+            NewCli.Type = EnumResultType.error
             NewCli.Erro = ex.HResult
             NewCli.Message = "ClientesGet Erro:: " &
                              " DesdeExclusive=" & DesdeExclusive &
@@ -366,7 +366,7 @@ Public Class SbsClientes
     ''' <summary>
     ''' Devolve o ultimo cliente alterado.
     ''' </summary>
-    ''' <returns>Types(SbsCliente): Info of selected Cliente or empty if Error. To check the Result use the Result.Type member. If Type is 0 (RetCode_OK) no error occurs.</returns>
+    ''' <returns>Types(SbsCliente): Info of selected Cliente or empty if Error. To check the Result use the Result.Type member. If Type is 0 (success) no error occurs.</returns>
     ''' <remarks>
     ''' </remarks>
     Public Function ClientesUltimoAlteradoGet() As SbsCliente
@@ -387,21 +387,21 @@ Public Class SbsClientes
                 If tbl2.Rows.Count > 0 Then
                     Dim _Rec2 As DataRow = tbl2.Rows(0)
                     Dim cliEnd = CopyClienteFromGCRowToEntity(_Rec2, result)
-                    result.Type = EnumResultType.RetCode_OK
+                    result.Type = EnumResultType.success
                     result.Message = cliEnd.Message
                     result.Erro = cliEnd.Erro
                 Else
-                    result.Type = EnumResultType.RetCode_Fail
+                    result.Type = EnumResultType.error
                     result.Message = "ClientesUltimoAlteradoGet Erro:: " &
                                      "Cliente não existe."
                 End If
             Else
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClientesUltimoAlteradoGet Erro:: " &
                                  "Não existem clientes selecionaveis"
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Erro = ex.HResult
             result.Message = "ClientesUltimoAlteradoGet Erro:: " & ex.Message
             If IsNothing(ex.InnerException) Then
@@ -444,8 +444,8 @@ Public Class SbsClientes
             For Each _RecLine As DataRow In tbl.Rows
                 Dim NewCli As New SbsCliente
                 Dim cliEnd = CopyClienteFromGCRowToEntity(_RecLine, NewCli)
-                If cliEnd.Type <> EnumResultType.RetCode_OK Then
-                    NewCli.Type = EnumResultType.RetCode_Fail
+                If cliEnd.Type <> EnumResultType.success Then
+                    NewCli.Type = EnumResultType.error
                     NewCli.Erro = cliEnd.Erro
                     NewCli.Message = cliEnd.Message
                 End If
@@ -455,7 +455,7 @@ Public Class SbsClientes
 
         Catch ex As Exception
             Dim NewCli As New SbsCliente
-            NewCli.Type = EnumResultType.RetCode_Fail
+            NewCli.Type = EnumResultType.error
             NewCli.Erro = ex.HResult
             NewCli.Message = "ClientesAlteradosGet Erro:: " &
                              " Desde=" & iSearchString &
@@ -490,8 +490,8 @@ Public Class SbsClientes
             If tbl.Rows.Count > 0 Then
                 Dim _RecLine As DataRow = tbl.Rows(0)
                 Dim cliEnd = CopyClienteFromGCRowToEntity(_RecLine, result)
-                If cliEnd.Type <> EnumResultType.RetCode_OK Then
-                    result.Type = EnumResultType.RetCode_Fail
+                If cliEnd.Type <> EnumResultType.success Then
+                    result.Type = EnumResultType.error
                     result.Erro = cliEnd.Erro
                     result.Message = "ClientePorNifGet Erro:: " &
                                      "Cliente <" & Nif & "> erro na leitura." & vbCrLf &
@@ -499,12 +499,12 @@ Public Class SbsClientes
                 End If
 
             Else
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClientePorNifGet Erro:: " &
                                  "Cliente com o NIF <" & Nif & "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Erro = ex.HResult
             result.Message = "ClientePorNifGet Erro:: " &
                              " Nif=" & Nif & vbCrLf &
@@ -536,8 +536,8 @@ Public Class SbsClientes
             If tbl.Rows.Count > 0 Then
                 Dim _RecLine As DataRow = tbl.Rows(0)
                 Dim cliEnd = CopyClienteFromGCRowToEntity(_RecLine, result)
-                If cliEnd.Type <> EnumResultType.RetCode_OK Then
-                    result.Type = EnumResultType.RetCode_Fail
+                If cliEnd.Type <> EnumResultType.success Then
+                    result.Type = EnumResultType.error
                     result.Erro = cliEnd.Erro
                     result.Message = "ClientePorTelefoneGet Erro:: " &
                                      "Cliente <" & tel & "> erro na leitura." & vbCrLf &
@@ -545,12 +545,12 @@ Public Class SbsClientes
                 End If
 
             Else
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClientePorTelefoneGet Erro:: " &
                                  "Cliente com o Telef. <" & tel & "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Erro = ex.HResult
             result.Message = "ClientePorTelefoneGet Erro:: " &
                              " Telef. =" & tel & vbCrLf &
@@ -584,8 +584,8 @@ Public Class SbsClientes
                 If tbl.Rows.Count > 0 Then
                     Dim _RecLine As DataRow = tbl.Rows(0)
                     Dim cliEnd = CopyClienteFromGCRowToEntity(_RecLine, result)
-                    If cliEnd.Type <> EnumResultType.RetCode_OK Then
-                        result.Type = EnumResultType.RetCode_Fail
+                    If cliEnd.Type <> EnumResultType.success Then
+                        result.Type = EnumResultType.error
                         result.Erro = cliEnd.Erro
                         result.Message = "ClientePorEmailGet Erro:: " &
                                          "Cliente <" & email & "> erro na leitura." & vbCrLf &
@@ -593,17 +593,17 @@ Public Class SbsClientes
                     End If
 
                 Else
-                    result.Type = EnumResultType.RetCode_Fail
+                    result.Type = EnumResultType.error
                     result.Message = "ClientePorEmailGet Erro:: " &
                                      "Cliente com o Email <" & email & "> não existe."
                 End If
             Else
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClientePorEmailGet Erro:: " &
                                  "Cliente com o Email <" & email & "> não válido para pesquisa."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Erro = ex.HResult
             result.Message = "ClientePorEmailGet Erro:: " &
                              " Email=" & email & vbCrLf &
@@ -633,7 +633,7 @@ Public Class SbsClientes
         Try
             Dim tbl As DataTable
             If UserId = "" Then
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClientePorAutenticacaoGet Erro:: UserId invalido."
             Else
                 iSearchString = "C.[IntranetUsername]='" & Replace(UserId, "'", "''") & "' " &
@@ -643,8 +643,8 @@ Public Class SbsClientes
                 If tbl.Rows.Count > 0 Then
                     Dim _RecLine As DataRow = tbl.Rows(0)
                     Dim cliEnd = CopyClienteFromGCRowToEntity(_RecLine, result)
-                    If cliEnd.Type <> EnumResultType.RetCode_OK Then
-                        result.Type = EnumResultType.RetCode_Fail
+                    If cliEnd.Type <> EnumResultType.success Then
+                        result.Type = EnumResultType.error
                         result.Erro = cliEnd.Erro
                         result.Message = "ClientePorAutenticacaoGet Erro:: " &
                                          "Cliente com o UserId <" & UserId & "> erro na leitura." & vbCrLf &
@@ -652,13 +652,13 @@ Public Class SbsClientes
                     End If
 
                 Else
-                    result.Type = EnumResultType.RetCode_Fail
+                    result.Type = EnumResultType.error
                     result.Message = "ClientePorAutenticacaoGet Erro:: " &
                                      "UserId ou Password invalido."
                 End If
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Erro = ex.HResult
             result.Message = "ClientePorAutenticacaoGet Erro:: " &
                              " UserId=" & UserId &
@@ -686,19 +686,19 @@ Public Class SbsClientes
         Try
             Dim tbl As DataTable
             If UserId = "" Then
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClienteUserIdExiste Erro:: UserId invalido."
             Else
                 iSearchString = "C.[IntranetUsername]='" & Replace(UserId, "'", "''") & "' "
                 tbl = SbsHlpDb.ClientesGenericQuery(iSearchString:=iSearchString, iMaxElem:=0, iAttachAtributos:=SbsHlpDb.Atributos.WebAtributos)
                 If tbl.Rows.Count > 0 Then
                 Else
-                    result.Type = EnumResultType.RetCode_Fail
+                    result.Type = EnumResultType.error
                     result.Message = "ClienteUserIdExiste Erro:: UserId não existe."
                 End If
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Message = "ClienteUserIdExiste Erro:: " & ex.Message
             If IsNothing(ex.InnerException) Then
             Else
@@ -716,7 +716,7 @@ Public Class SbsClientes
     ''' <summary>
     ''' Cria um Cliente Destinado a ser inserido.
     ''' </summary>
-    ''' <returns>Types(SbsCliente): Info of selected Cliente or empty if Error. To check the Result use the Result.Type member. If Type is 0 (RetCode_OK) no error occurs.</returns>
+    ''' <returns>Types(SbsCliente): Info of selected Cliente or empty if Error. To check the Result use the Result.Type member. If Type is 0 (success) no error occurs.</returns>
     ''' <remarks>
     ''' </remarks>
     Public Function ClienteCreate() As SbsCliente
@@ -733,8 +733,8 @@ Public Class SbsClientes
             If tbl.Rows.Count > 0 Then
                 Dim _RecLine As DataRow = tbl.Rows(0)
                 Dim cliEnd = CopyClienteFromGCRowToEntity(_RecLine, result)
-                If cliEnd.Type <> EnumResultType.RetCode_OK Then
-                    result.Type = EnumResultType.RetCode_Fail
+                If cliEnd.Type <> EnumResultType.success Then
+                    result.Type = EnumResultType.error
                     result.Erro = cliEnd.Erro
                     result.Message = "ClienteCreate Erro:: " &
                                      "Cliente Padrão <" & defaultID & "> erro na leitura." & vbCrLf &
@@ -752,12 +752,12 @@ Public Class SbsClientes
                     End If
                 End If
             Else
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClienteCreate Erro:: " &
                                  "Cliente Padrão <" & defaultID & "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Erro = ex.HResult
             result.Message = "ClienteCreate Erro:: " & ex.Message
             If IsNothing(ex.InnerException) Then
@@ -793,13 +793,13 @@ Public Class SbsClientes
                 End If
             Case Else
                 If Nif = "" Then
-                    result.Type = EnumResultType.RetCode_Fail
+                    result.Type = EnumResultType.error
                     result.Message = "ClienteInsertEx Erro:: " &
                                      "Nº de Contribuinte é obrigatório."
                 End If
         End Select
 
-        If result.Type = EnumResultType.RetCode_OK Then
+        If result.Type = EnumResultType.success Then
             Dim invInit As SbsResult = Nothing
             Dim sbsapi As New SbsApi(gl_Settings.ApiPercursoLog, gl_Settings.AppVersao)
             Dim oApi As Object = Nothing
@@ -809,7 +809,7 @@ Public Class SbsClientes
                 '*************************************************************
                 'fabrica do cliente
                 result = ClienteCreate()
-                If result.Type = EnumResultType.RetCode_OK Then
+                If result.Type = EnumResultType.success Then
                     result.Nome = Nome
                     result.Morada = Morada
 
@@ -824,16 +824,16 @@ Public Class SbsClientes
                 '*************************************************************
                 '*************************************************************
                 'Conversão
-                If result.Type = EnumResultType.RetCode_OK Then
+                If result.Type = EnumResultType.success Then
                     invInit = sbsapi.Inicializar(gl_Settings.ApiPercursoWin, gl_Settings.ApiPercursoLog, gl_Settings.ApiEmpresa, gl_Settings.ApiUser, gl_Settings.ApiPassWord, gl_Settings.ApiUserAlt, gl_Settings.ApiPassWordAlt)
-                    If invInit.Type <> EnumResultType.RetCode_OK Then
+                    If invInit.Type <> EnumResultType.success Then
                         result.Type = invInit.Type
                         result.Message = invInit.Message
                         result.Erro = invInit.Erro
                     Else
                         oApi = sbsapi.ClienteLer(gl_Settings.DefaultCliente)
                     End If
-                    If sbsapi.Estado().Type = EnumResultType.RetCode_OK Then
+                    If sbsapi.Estado().Type = EnumResultType.success Then
                         InvResult = CopyClienteFromEntityToApi(result, oApi)
                     Else
                         InvResult = sbsapi.Estado()
@@ -845,7 +845,7 @@ Public Class SbsClientes
                 '*************************************************************
                 '*************************************************************
                 'inserção
-                If result.Type = EnumResultType.RetCode_OK Then
+                If result.Type = EnumResultType.success Then
                     oApi.Numero = 0
                     InvResult = sbsapi.ClienteInserir(oApi)
                     result.Type = InvResult.Type
@@ -853,7 +853,7 @@ Public Class SbsClientes
                     result.Erro = InvResult.Erro
                 End If
             Catch ex As Exception
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Erro = ex.HResult
                 result.Message = "ClienteInsertEx Erro:: " &
                                  "Nif " & Nif & vbCrLf &
@@ -891,18 +891,18 @@ Public Class SbsClientes
         result = New SbsCliente
         Try
             If Codigo = "" Then
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClienteUpdateEx Erro:: Código de cliente é obrigatório."
             End If
 
             If Nif = "" Then
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClienteUpdateEx Erro:: " &
                                  "Nº de Contribuinte é obrigatório."
             End If
-            If result.Type = EnumResultType.RetCode_OK Then
+            If result.Type = EnumResultType.success Then
                 cliGet = ClienteGet(Codigo)
-                If cliGet.Type = EnumResultType.RetCode_OK Then
+                If cliGet.Type = EnumResultType.success Then
                     cliGet.Nome = Nome
                     cliGet.Morada = Morada
 
@@ -921,25 +921,25 @@ Public Class SbsClientes
                 'Conversão
                 InvResult = sbsapi.Inicializar(gl_Settings.ApiPercursoWin, gl_Settings.ApiPercursoLog, gl_Settings.ApiEmpresa, gl_Settings.ApiUser, gl_Settings.ApiPassWord, gl_Settings.ApiUserAlt, gl_Settings.ApiPassWordAlt)
 
-                If InvResult.Type <> EnumResultType.RetCode_OK Then
+                If InvResult.Type <> EnumResultType.success Then
                     result.Type = InvResult.Type
                     result.Erro = InvResult.Erro
                     result.Message = InvResult.Message
                 Else
                     oApi = sbsapi.ClienteLer(Codigo)
                 End If
-                If result.Type = EnumResultType.RetCode_OK AndAlso sbsapi.Estado().Type = EnumResultType.RetCode_OK Then
+                If result.Type = EnumResultType.success AndAlso sbsapi.Estado().Type = EnumResultType.success Then
                     result = CopyClienteFromEntityToApi(cliGet, oApi)
                 End If
             End If
             '*************************************************************
             '*************************************************************
             'Alteração
-            If result.Type = EnumResultType.RetCode_OK Then
+            If result.Type = EnumResultType.success Then
                 result = sbsapi.ClienteAlterar(oApi)
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Message = "ClienteUpdateEx Erro:: " &
                              "Codigo " & Codigo & vbCrLf &
                              ex.Message
@@ -968,21 +968,21 @@ Public Class SbsClientes
         result = New SbsCliente
         Try
             If Codigo = "" Then
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClienteAutenticacaoUpdate Erro:: Código de cliente é obrigatório."
             End If
 
             If UserId = "" Then
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClienteAutenticacaoUpdate Erro:: User Id é obrigatório."
             End If
             If Password = "" Then
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClienteAutenticacaoUpdate Erro:: Password é obrigatória."
             End If
-            If result.Type = EnumResultType.RetCode_OK Then
+            If result.Type = EnumResultType.success Then
                 cliGet = ClienteGet(Codigo)
-                If cliGet.Type = EnumResultType.RetCode_OK Then
+                If cliGet.Type = EnumResultType.success Then
                     cliGet.UserId = UserId
                     cliGet.PassWord = Password
                     SbsHlpDb.ClientesAutenticacaoUpdate(cliGet.Codigo, cliGet.UserId, cliGet.PassWord)
@@ -993,7 +993,7 @@ Public Class SbsClientes
             gl_Log.WriteEntry("ClienteAutenticacaoUpdate 1 " & SbsHlpDb.DataClassToString(GetType(SbsCliente), result),
                               SbsLogger.LogEntryType.EntryInformation, gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug)
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Message = "ClienteAutenticacaoUpdate Erro:: " & ex.Message
             If IsNothing(ex.InnerException) Then
             Else
@@ -1016,7 +1016,7 @@ Public Class SbsClientes
         gl_Log.WriteEntry("ClienteInsert INI " & SbsHlpDb.DataClassToString(GetType(SbsCliente), Cliente),
                           SbsLogger.LogEntryType.EntryInformation, gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug)
         If IsNothing(Cliente) Then
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Message = "ClienteInsert Erro:: Parametro cliente inválido. Está nulo."
         Else
             Try
@@ -1024,13 +1024,13 @@ Public Class SbsClientes
                 '*************************************************************
                 'Conversão
                 InvResult = sbsapi.Inicializar(gl_Settings.ApiPercursoWin, gl_Settings.ApiPercursoLog, gl_Settings.ApiEmpresa, gl_Settings.ApiUser, gl_Settings.ApiPassWord, gl_Settings.ApiUserAlt, gl_Settings.ApiPassWordAlt)
-                If InvResult.Type <> EnumResultType.RetCode_OK Then
+                If InvResult.Type <> EnumResultType.success Then
                     result.Type = InvResult.Type
                     result.Erro = InvResult.Erro
                     result.Message = InvResult.Message
                 End If
                 oApi = sbsapi.ClienteLer(gl_Settings.DefaultCliente)
-                If sbsapi.Estado().Type = EnumResultType.RetCode_OK Then
+                If sbsapi.Estado().Type = EnumResultType.success Then
                     result = CopyClienteFromEntityToApi(Cliente, oApi)
                 Else
                     result.Type = sbsapi.Estado().Type
@@ -1040,12 +1040,12 @@ Public Class SbsClientes
                 '*************************************************************
                 '*************************************************************
                 'inserção
-                If result.Type = EnumResultType.RetCode_OK Then
+                If result.Type = EnumResultType.success Then
                     oApi.Numero = 0
                     result = sbsapi.ClienteInserir(oApi)
                 End If
             Catch ex As Exception
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Erro = ex.HResult
                 result.Message = "ClienteInsert Erro:: " & SbsHlpDb.DataClassToString(GetType(SbsCliente), Cliente) & vbCrLf & ex.Message
                 If IsNothing(ex.InnerException) Then
@@ -1073,15 +1073,15 @@ Public Class SbsClientes
                           SbsLogger.LogEntryType.EntryInformation, gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug)
         Try
             If IsNothing(Cliente) Then
-                result.Type = EnumResultType.RetCode_Fail
+                result.Type = EnumResultType.error
                 result.Message = "ClienteUpdate Erro:: Parametro cliente inválido. Está nulo."
             End If
-            If sbsapi.Estado().Type = EnumResultType.RetCode_OK Then
+            If sbsapi.Estado().Type = EnumResultType.success Then
                 '*************************************************************
                 '*************************************************************
                 'Conversão
                 InvResult = sbsapi.Inicializar(gl_Settings.ApiPercursoWin, gl_Settings.ApiPercursoLog, gl_Settings.ApiEmpresa, gl_Settings.ApiUser, gl_Settings.ApiPassWord, gl_Settings.ApiUserAlt, gl_Settings.ApiPassWordAlt)
-                If InvResult.Type <> EnumResultType.RetCode_OK Then
+                If InvResult.Type <> EnumResultType.success Then
                     result.Type = InvResult.Type
                     result.Message = InvResult.Message
                     result.Erro = InvResult.Erro
@@ -1089,17 +1089,17 @@ Public Class SbsClientes
                     oApi = sbsapi.ClienteLer(Cliente.Codigo)
                 End If
             End If
-            If sbsapi.Estado().Type = EnumResultType.RetCode_OK Then
+            If sbsapi.Estado().Type = EnumResultType.success Then
                 result = CopyClienteFromEntityToApi(Cliente, oApi)
             End If
             '*************************************************************
             '*************************************************************
             'Alteração
-            If result.Type = EnumResultType.RetCode_OK Then
+            If result.Type = EnumResultType.success Then
                 result = sbsapi.ClienteAlterar(oApi)
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Erro = ex.HResult
             result.Message = "ClienteUpdate Erro:: " & SbsHlpDb.DataClassToString(GetType(SbsCliente), Cliente) & vbCrLf & ex.Message
             If IsNothing(ex.InnerException) Then
@@ -1177,7 +1177,7 @@ Public Class SbsClientes
             End Select
 
         Catch ex As Exception
-            cli.Type = EnumResultType.RetCode_Fail
+            cli.Type = EnumResultType.error
             cli.Erro = ex.HResult
             cli.Message = "ClienteBuildNewCodigo Erro:: " & SbsHlpDb.DataClassToString(GetType(SbsCliente), cli) & vbCrLf & ex.Message
             If IsNothing(ex.InnerException) Then
@@ -1224,7 +1224,7 @@ Public Class SbsClientes
             Cli.SufixoCtb = SbsHlpDb.NotNull(row("SUFCT"), "")
             Cli.Telefone = SbsHlpDb.NotNull(row("TELEF"), "")
             Cli.TeleMovel = SbsHlpDb.NotNull(row("TELEX"), "")
-            Cli.Type = EnumResultType.RetCode_OK
+            Cli.Type = EnumResultType.success
             Cli.UserId = SbsHlpDb.NotNull(row("USERID"), "")
             Cli.Vendedor = SbsHlpDb.NotNull(row("VENDEDOR"), "")
             Cli.VendedorDescr = SbsHlpDb.NotNull(row("VENDEDORDESCR"), "")
@@ -1232,7 +1232,7 @@ Public Class SbsClientes
             Cli.ZonaGeograficaDescr = SbsHlpDb.NotNull(row("ZONAGEOGRAFICADESCR"), "")
 
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Erro = ex.HResult
             result.Message = "CopyClienteFromGCRowToEntity Erro:: " & ex.Message
             If IsNothing(ex.InnerException) Then
@@ -1276,7 +1276,7 @@ Public Class SbsClientes
 
 
         Catch ex As Exception
-            result.Type = EnumResultType.RetCode_Fail
+            result.Type = EnumResultType.error
             result.Erro = ex.HResult
             result.Message = "CopyClienteFromEntityToApi Erro:: " & ex.Message
             If IsNothing(ex.InnerException) Then

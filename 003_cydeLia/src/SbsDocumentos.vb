@@ -81,7 +81,7 @@ Public Class SbsDocumentos
     Public Function DocumentoGet(ByVal Codigo As String, ByVal Numero As Integer, ByVal Serie As String, ByVal Ano As Integer) As SbsDocumentoComercial
 
 
-        ' Each step runs only while Type is still Sucesso, so the Type, Message and Erro of
+        ' Each step runs only while Type is still success, so the Type, Message and Erro of
         ' the first failing step are the ones returned.
         Dim oResp As New SbsDocumentoComercial
         Dim Res As SbsResult = Nothing
@@ -99,14 +99,14 @@ Public Class SbsDocumentos
             ' The semaphore is taken before Inicializar. When it cannot be taken, Type becomes
             ' Erro and every later step is skipped, but the Finally block still runs.
             If oApi.Semaforo_SetRed = False Then
-                oResp.Type = EnumResultType.Erro
+                oResp.Type = EnumResultType.error
                 oResp.Message = "DocumentoGet Erro : " & szId & ":  Não foi possivel bloquear semaforo."
                 gl_Log.WriteEntry(oResp.Message, SbsLogger.LogEntryType.EntryError, 22201, True)
             Else
                 gl_Log.WriteEntry("Semaforo Bloqueado" & szId & ": ", SbsLogger.LogEntryType.EntryInformation, 22201, True)
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
 
                 Res = oApi.Inicializar(gl_Settings.ApiPercursoWin, gl_Settings.ApiPercursoLog, gl_Settings.ApiEmpresa, gl_Settings.ApiUser, gl_Settings.ApiPassWord, gl_Settings.ApiUserAlt, gl_Settings.ApiPassWordAlt)
                 oResp.Type = Res.Type
@@ -116,14 +116,14 @@ Public Class SbsDocumentos
 
                 ' A warning from Inicializar counts as success, so the read goes on. The
                 ' warning text stays in Message unless a later step overwrites it.
-                If oResp.Type = EnumResultType.Aviso Then
-                    oResp.Type = EnumResultType.Sucesso
+                If oResp.Type = EnumResultType.warning Then
+                    oResp.Type = EnumResultType.success
                 End If
 
             End If
 
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 ' oCab holds the API object read here. Both translators use it, and it is
                 ' released in Finally whether or not they ran.
                 oCab = oApi.DocComercialLer(Codigo, Numero, Serie, Ano)
@@ -132,13 +132,13 @@ Public Class SbsDocumentos
                 oResp.Erro = oApi.Estado.Erro
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 Res = TranslateCabApiToCabContrato(oCab, oResp)
                 oResp.Type = Res.Type
                 oResp.Message = Res.Message
                 oResp.Erro = Res.Erro
             End If
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 Res = TranslateLinhasApiToLinhasContrato(oCab, oResp)
                 oResp.Type = Res.Type
                 oResp.Message = Res.Message
@@ -147,7 +147,7 @@ Public Class SbsDocumentos
 
         Catch ex As Exception
 
-            oResp.Type = EnumResultType.Erro
+            oResp.Type = EnumResultType.error
             oResp.Erro = ex.HResult
             oResp.Message = "DocumentoGet Erro:: " & szId & ":  Tipo=" & Codigo & " Numero=" & Numero.ToString & " Serie=" & Serie & " Ano=" & Ano.ToString & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -161,7 +161,7 @@ Public Class SbsDocumentos
             ' SetGreen runs even when SetRed failed. If the release fails, the result becomes
             ' Erro and Message is replaced, even after a successful read.
             If oApi.Semaforo_SetGreen = False Then
-                oResp.Type = EnumResultType.Erro
+                oResp.Type = EnumResultType.error
                 oResp.Message = "DocumentoGet Erro : " & szId & ":  Não foi possivel desbloquear semaforo."
                 gl_Log.WriteEntry(oResp.Message, SbsLogger.LogEntryType.EntryError, 22201, True)
             Else
@@ -207,38 +207,38 @@ Public Class SbsDocumentos
             oResp.Message = oApiResp.Message
             oResp.Erro = oApiResp.Erro
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 oDocApi = oApi.DocComercialAlocar()
 
                 'Verifica se alocou objecto
                 If IsNothing(oDocApi) Then
                     ' A document object that could not be allocated is reported with Erro
                     ' 100001.
-                    oResp.Type = EnumResultType.Erro
+                    oResp.Type = EnumResultType.error
                     oResp.Message = "Não foi possivel alocar Documento Comercial"
                     oResp.Erro = 100001
                 End If
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 ' When the header fails, only Type and Message are copied, so Erro keeps the
                 ' value set by Inicializar.
                 Resp = TranslateCabContratoEmStringToCabApi(oDocApi, Header)
-                If Resp.Type <> EnumResultType.Sucesso Then
+                If Resp.Type <> EnumResultType.success Then
                     oResp.Type = Resp.Type
                     oResp.Message = Resp.Message
                 End If
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 Resp = CopyFromLinhasContratoEmStringToLinhasApi(oApi, oDocApi, Linhas)
-                If Resp.Type <> EnumResultType.Sucesso Then
+                If Resp.Type <> EnumResultType.success Then
                     oResp.Type = Resp.Type
                     oResp.Message = Resp.Message
                 End If
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 Dim nCopia As Integer = 0
                 ' nCopia is 3 for a certified document type and 1 otherwise. It is passed as
                 ' the second argument to DocComercialFinalizar.
@@ -248,11 +248,11 @@ Public Class SbsDocumentos
                     nCopia = 1
                 End If
                 Resp = oApi.DocComercialFinalizar(oDocApi, nCopia, True, gl_Settings.DocEncFinaliza)
-                If Resp.Type = EnumResultType.Sucesso Then
+                If Resp.Type = EnumResultType.success Then
                     ' On success Message holds the stored key as "tipo|serie|numero|ano", read
                     ' back from the API object after finalizing. Callers split it on "|".
                     oResp.Message = oDocApi.cab.TipoDocumento & "|" & oDocApi.cab.Serie & "|" & oDocApi.cab.NossoNoDocumento & "|" & oDocApi.cab.Ano
-                    oResp.Type = EnumResultType.Sucesso
+                    oResp.Type = EnumResultType.success
                 Else
                     oResp.Type = Resp.Type
                     oResp.Message = Resp.Message
@@ -261,7 +261,7 @@ Public Class SbsDocumentos
 
         Catch ex As Exception
 
-            oResp.Type = EnumResultType.Erro
+            oResp.Type = EnumResultType.error
             oResp.Message = "DocumentoInsertEx Erro:: " & " Header=" & Header & " Linhas=" & Linhas & vbCrLf & ex.Message
             oResp.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -302,35 +302,35 @@ Public Class SbsDocumentos
             oResp.Message = oApiResp.Message
             oResp.Erro = oApiResp.Erro
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 oDocApi = oApi.DocComercialAlocar()
                 'Verifica se alocou objecto
                 If IsNothing(oDocApi) Then
-                    oResp.Type = EnumResultType.Erro
+                    oResp.Type = EnumResultType.error
                     oResp.Message = "Não foi possivel alocar Documento Comercial"
                     oResp.Erro = 100001
                 End If
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
 
                 Resp = TranslateCabContratoEmStringToCabApiVelvano(oDocApi, Header)
-                If Resp.Type <> EnumResultType.Sucesso Then
+                If Resp.Type <> EnumResultType.success Then
                     oResp.Type = Resp.Type
                     oResp.Message = Resp.Message
                 End If
 
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 Resp = CopyFromLinhasContratoEmStringToLinhasApi(oApi, oDocApi, Linhas)
-                If Resp.Type <> EnumResultType.Sucesso Then
+                If Resp.Type <> EnumResultType.success Then
                     oResp.Type = Resp.Type
                     oResp.Message = Resp.Message
                 End If
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 Dim nCopia As Integer = 0
                 If oDocApi.IsDocumentoCertificacao Then
                     nCopia = 3
@@ -338,9 +338,9 @@ Public Class SbsDocumentos
                     nCopia = 1
                 End If
                 Resp = oApi.DocComercialFinalizar(oDocApi, nCopia, True, gl_Settings.DocEncFinaliza)
-                If Resp.Type = EnumResultType.Sucesso Then
+                If Resp.Type = EnumResultType.success Then
                     oResp.Message = oDocApi.cab.TipoDocumento & "|" & oDocApi.cab.Serie & "|" & oDocApi.cab.NossoNoDocumento & "|" & oDocApi.cab.Ano
-                    oResp.Type = EnumResultType.Sucesso
+                    oResp.Type = EnumResultType.success
                 Else
                     oResp.Type = Resp.Type
                     oResp.Message = Resp.Message
@@ -349,7 +349,7 @@ Public Class SbsDocumentos
 
         Catch ex As Exception
 
-            oResp.Type = EnumResultType.Erro
+            oResp.Type = EnumResultType.error
             oResp.Message = "DocumentoInsertExVelvano Erro:: " & " Header=" & Header & " Linhas=" & Linhas & vbCrLf & ex.Message
             oResp.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -388,35 +388,35 @@ Public Class SbsDocumentos
             oResp.Message = oApiResp.Message
             oResp.Erro = oApiResp.Erro
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 oDocApi = oApi.DocComercialAlocar()
                 'Verifica se alocou objecto
                 If IsNothing(oDocApi) Then
-                    oResp.Type = EnumResultType.Erro
+                    oResp.Type = EnumResultType.error
                     oResp.Message = "Não foi possivel alocar Documento Comercial"
                     oResp.Erro = 100001
                 End If
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
 
                 Resp = TranslateCabContratoEmStringToCabApiLions(oDocApi, Header)
-                If Resp.Type <> EnumResultType.Sucesso Then
+                If Resp.Type <> EnumResultType.success Then
                     oResp.Type = Resp.Type
                     oResp.Message = Resp.Message
                 End If
 
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 Resp = CopyFromLinhasContratoEmStringToLinhasApi(oApi, oDocApi, Linhas)
-                If Resp.Type <> EnumResultType.Sucesso Then
+                If Resp.Type <> EnumResultType.success Then
                     oResp.Type = Resp.Type
                     oResp.Message = Resp.Message
                 End If
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 Dim nCopia As Integer = 0
                 If oDocApi.IsDocumentoCertificacao Then
                     nCopia = 3
@@ -424,9 +424,9 @@ Public Class SbsDocumentos
                     nCopia = 1
                 End If
                 Resp = oApi.DocComercialFinalizar(oDocApi, nCopia, True, gl_Settings.DocEncFinaliza)
-                If Resp.Type = EnumResultType.Sucesso Then
+                If Resp.Type = EnumResultType.success Then
                     oResp.Message = oDocApi.cab.TipoDocumento & "|" & oDocApi.cab.Serie & "|" & oDocApi.cab.NossoNoDocumento & "|" & oDocApi.cab.Ano
-                    oResp.Type = EnumResultType.Sucesso
+                    oResp.Type = EnumResultType.success
                 Else
                     oResp.Type = Resp.Type
                     oResp.Message = Resp.Message
@@ -435,7 +435,7 @@ Public Class SbsDocumentos
 
         Catch ex As Exception
 
-            oResp.Type = EnumResultType.Erro
+            oResp.Type = EnumResultType.error
             oResp.Message = "DocumentoInsertExLions Erro:: " & " Header=" & Header & " Linhas=" & Linhas & vbCrLf & ex.Message
             oResp.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -516,23 +516,23 @@ Public Class SbsDocumentos
         Try
 
             If IsNothing(Doc) Then
-                oResp.Type = EnumResultType.Erro
+                oResp.Type = EnumResultType.error
                 oResp.Message = "Documento não está alocado. "
             End If
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 If IsNothing(ln) Then
-                    oResp.Type = EnumResultType.Erro
+                    oResp.Type = EnumResultType.error
                     oResp.Message = "Linha não está alocada."
                 End If
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 Doc.DocLines.Add(ln)
             End If
 
         Catch ex As Exception
 
-            oResp.Type = EnumResultType.Erro
+            oResp.Type = EnumResultType.error
             oResp.Erro = ex.HResult
             oResp.Message = "DocumentoAdicionarLinha Erro:: " & DataClassToString(GetType(SbsDocumentoComercial), Doc) & vbCrLf & DataClassToString(GetType(SbsDocumentoComercialLin), ln) & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -564,16 +564,16 @@ Public Class SbsDocumentos
         Try
 
             If IsNothing(Doc) Then
-                oResp.Type = EnumResultType.Erro
+                oResp.Type = EnumResultType.error
                 oResp.Message = "Documento não está alocado. "
             End If
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 If IsNothing(ln) Then
-                    oResp.Type = EnumResultType.Erro
+                    oResp.Type = EnumResultType.error
                     oResp.Message = "Linha não está alocada."
                 End If
             End If
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 ' DocLotes is created on first use, so a document whose lot list is Nothing
                 ' can still receive lots.
                 If IsNothing(Doc.DocLotes) Then
@@ -585,7 +585,7 @@ Public Class SbsDocumentos
 
         Catch ex As Exception
 
-            oResp.Type = EnumResultType.Erro
+            oResp.Type = EnumResultType.error
             oResp.Erro = ex.HResult
             oResp.Message = "DocumentoAdicionarLoteLinha Erro:: " & DataClassToString(GetType(SbsDocumentoComercial), Doc) & vbCrLf & DataClassToString(GetType(SbsDocumentoComercialLin), ln) & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -626,20 +626,20 @@ Public Class SbsDocumentos
             ' A null Doc marks Erro, but the semaphore is still taken here and released in
             ' Finally.
             If IsNothing(Doc) Then
-                oResp.Type = EnumResultType.Erro
+                oResp.Type = EnumResultType.error
                 oResp.Message = "Documento não está alocado "
                 gl_Log.WriteEntry("DocumentoInsert 1 " & szId & ": " & DataClassToString(GetType(SbsResult), oResp), SbsLogger.LogEntryType.EntryInformation, (gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug))
             End If
 
             If oApi.Semaforo_SetRed = False Then
-                oResp.Type = EnumResultType.Erro
+                oResp.Type = EnumResultType.error
                 oResp.Message = "DocumentoInsert Erro : " & szId & ":  Não foi possivel bloquear semaforo."
                 gl_Log.WriteEntry(oResp.Message, SbsLogger.LogEntryType.EntryError, 22201, True)
             Else
                 gl_Log.WriteEntry("Semaforo Bloqueado" & szId & ": ", SbsLogger.LogEntryType.EntryInformation, 22201, True)
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 oApiResp = oApi.Inicializar(gl_Settings.ApiPercursoWin, gl_Settings.ApiPercursoLog, gl_Settings.ApiEmpresa, gl_Settings.ApiUser, gl_Settings.ApiPassWord, gl_Settings.ApiUserAlt, gl_Settings.ApiPassWordAlt)
                 oResp.Type = oApiResp.Type
                 oResp.Message = oApiResp.Message
@@ -650,24 +650,24 @@ Public Class SbsDocumentos
 
                 ' A warning from Inicializar counts as success so the insert goes on. The
                 ' warning text stays in Message until the next step overwrites it.
-                If oResp.Type = EnumResultType.Aviso Then
-                    oResp.Type = EnumResultType.Sucesso
+                If oResp.Type = EnumResultType.warning Then
+                    oResp.Type = EnumResultType.success
                 End If
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 oDocApi = oApi.DocComercialAlocar()
 
                 'Verifica se alocou objecto
                 If IsNothing(oDocApi) Then
-                    oResp.Type = EnumResultType.Erro
+                    oResp.Type = EnumResultType.error
                     oResp.Message = "Não foi possivel alocar Documento Comercial"
                     oResp.Erro = 100001
                     gl_Log.WriteEntry("DocumentoInsert 3 " & szId & ": " & DataClassToString(GetType(SbsResult), oResp), SbsLogger.LogEntryType.EntryInformation, (gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug))
                 End If
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 ' Order matters: the header first, then the lines, then the lots. Each lot
                 ' carries the number of the document line it belongs to.
                 oApiResp = TranslateCabContratoToCabApi(oApi, Doc, oDocApi)
@@ -676,21 +676,21 @@ Public Class SbsDocumentos
                 oResp.Erro = oApiResp.Erro
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 oApiResp = TranslateLinhasContratoToLinhasApi(oApi, Doc, oDocApi)
                 oResp.Type = oApiResp.Type
                 oResp.Message = oApiResp.Message
                 oResp.Erro = oApiResp.Erro
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 oApiResp = TranslateLotesContratoToLotesApi(oApi, Doc, oDocApi)
                 oResp.Type = oApiResp.Type
                 oResp.Message = oApiResp.Message
                 oResp.Erro = oApiResp.Erro
             End If
 
-            If oResp.Type = EnumResultType.Sucesso Then
+            If oResp.Type = EnumResultType.success Then
                 Dim nCopia As Integer = 0
                 If oDocApi.IsDocumentoCertificacao Then
                     nCopia = 3
@@ -706,7 +706,7 @@ Public Class SbsDocumentos
 
                 gl_Log.WriteEntry("DocumentoInsert 6 " & szId & ": " & DataClassToString(GetType(SbsResult), oResp), SbsLogger.LogEntryType.EntryInformation, (gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug))
 
-                If oResp.Type = EnumResultType.Sucesso Then
+                If oResp.Type = EnumResultType.success Then
                     ' After a successful finalize, the header is refreshed from the API
                     ' object, so the caller's Doc shows the number and totals the ERP
                     ' assigned. DocLotes is not refreshed.
@@ -714,7 +714,7 @@ Public Class SbsDocumentos
                     oResp.Type = oApiResp.Type
                     oResp.Message = oApiResp.Message
                     oResp.Erro = oApiResp.Erro
-                    If oResp.Type = EnumResultType.Sucesso Then
+                    If oResp.Type = EnumResultType.success Then
                         ' The lines are cleared before they are rebuilt from the API. Without
                         ' this, every line would come back twice.
                         Doc.DocLines.Clear()
@@ -722,7 +722,7 @@ Public Class SbsDocumentos
                         oResp.Type = oApiResp.Type
                         oResp.Message = oApiResp.Message
                         oResp.Erro = oApiResp.Erro
-                        If oResp.Type = EnumResultType.Sucesso Then
+                        If oResp.Type = EnumResultType.success Then
                         Else
                             ' Finalize has already succeeded here, so a read-back error is
                             ' also written into Doc itself. The caller can then see that the
@@ -748,7 +748,7 @@ Public Class SbsDocumentos
             End If
 
         Catch ex As Exception
-            oResp.Type = EnumResultType.Erro
+            oResp.Type = EnumResultType.error
             oResp.Erro = ex.HResult
             oResp.Message = "DocumentoIns Erro : " & szId & ": " & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -762,7 +762,7 @@ Public Class SbsDocumentos
             ' SetGreen runs even when SetRed failed. If it fails, the result becomes Erro and
             ' Message is replaced, even after a successful insert.
             If oApi.Semaforo_SetGreen = False Then
-                oResp.Type = EnumResultType.Erro
+                oResp.Type = EnumResultType.error
                 oResp.Message = "DocumentoInsert Erro : " & szId & ":  Não foi possivel desbloquear semaforo."
                 gl_Log.WriteEntry(oResp.Message, SbsLogger.LogEntryType.EntryError, 22201, True)
             Else
@@ -804,7 +804,7 @@ Public Class SbsDocumentos
             End If
         Catch ex As Exception
 
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "DocumentosUltimaData Erro:: " & " TipoDoc=" & TipoDoc & " Serie=" & Serie & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -877,7 +877,7 @@ Public Class SbsDocumentos
                     ln.Quantidade = SbsHlpDb.NotNull(dr.Item("QUANT"), 0)
                     ln.Serie = SbsHlpDb.NotNull(dr.Item("SERIE"), "")
                     ln.TipoDocumento = SbsHlpDb.NotNull(dr.Item("TPDOCUM"), "")
-                    ln.Type = EnumResultType.Sucesso
+                    ln.Type = EnumResultType.success
 
                     LnsCIN.Linhas.Add(ln)
                 Next
@@ -924,7 +924,7 @@ Public Class SbsDocumentos
             End If
 
         Catch ex As Exception
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "DocumentoLinhasQueSatisfazem Erro : " & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -997,7 +997,7 @@ Public Class SbsDocumentos
             Next
         Catch ex As Exception
 
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = IIf(Res.Message = "", "DocumentoSatisfazerLinhas Erro : " & ex.Message, Res.Message & vbCrLf & "DocumentoSatisfazerLinhas Erro : " & ex.Message)
             If Not IsNothing(ex.InnerException) Then
@@ -1032,7 +1032,7 @@ Public Class SbsDocumentos
 
         gl_Log.WriteEntry("DocumentoPdfGet Inicio Tipo " & Tipo & " Numero " & Numero.ToString & " Serie " & Serie & " Ano " & Ano.ToString, SbsLogger.LogEntryType.EntryInformation, True)
 
-        Res.Type = EnumResultType.Sucesso
+        Res.Type = EnumResultType.success
         Res.Message = ""
         Try
 
@@ -1041,7 +1041,7 @@ Public Class SbsDocumentos
             ' Integer.MaxValue raises OverflowException, which is caught below and returned as
             ' Erro.
             Dim rXkernel As SbsResult = Me.DocumentoPrintPdf(Tipo, Serie, Numero, Ano, ficheiroDestino)
-            If rXkernel.Type = EnumResultType.Sucesso Then
+            If rXkernel.Type = EnumResultType.success Then
                 Dim parts() As String
                 Dim fich As String
 
@@ -1053,7 +1053,7 @@ Public Class SbsDocumentos
 
                 Res.Name = parts(parts.Length - 1)
                 ' EncodeFile returns "" when it cannot read the file, so Imagem can be empty
-                ' while Type is Sucesso.
+                ' while Type is success.
                 Res.Imagem = Me.EncodeFile(ficheiroDestino)
 
             Else
@@ -1066,7 +1066,7 @@ Public Class SbsDocumentos
 
 
         Catch ex As Exception
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Message = "DocumentoPdfGet Erro : " & ex.Message
 
             If Not IsNothing(ex.InnerException) Then
@@ -1111,7 +1111,7 @@ Public Class SbsDocumentos
 
             'SE não encontrou documento anula tudo
             If dt.Rows.Count = 0 Then
-                Res.Type = EnumResultType.Erro
+                Res.Type = EnumResultType.error
                 Res.Message = "DocumentoPrintPdf:: Erro " & String.Format("Documento {0}-{1}-{2}-{3} Não existe.", tpdoc, serie, numero, ano)
                 ' The jump skips printing and goes to the label inside Try. fichDestino keeps
                 ' the value it was given.
@@ -1217,7 +1217,7 @@ Public Class SbsDocumentos
 imprime_fim:
 
         Catch ex As Exception
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Message = "Documentos::DocumentoPrintPdf Erro " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 Res.Message = Res.Message & vbCrLf & "Inner : " & ex.InnerException.Message
@@ -1296,7 +1296,7 @@ imprime_fim:
 
 
         Catch ex As Exception
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "TranslateCabApiToCabContrato Erro : " & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -1378,7 +1378,7 @@ imprime_fim:
                 Doc.DocLines.Add(oLnSbs)
             Next
         Catch ex As Exception
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "TranslateLinhasApiToLinhasContrato Erro : " & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -1408,7 +1408,7 @@ imprime_fim:
 
             CabCtr = sHeader.Split(Chr(254))
             If CabCtr.Length < 5 Then
-                Res.Type = EnumResultType.Erro
+                Res.Type = EnumResultType.error
                 Res.Message = "Erro ao processar Cabeçalho : Numero de parametros inválido"
             Else
 
@@ -1428,7 +1428,7 @@ imprime_fim:
                 ' The customer must exist. When it does not, the Erro result from
                 ' ClienteExiste is returned; Terceiro is not set and validar is not called.
                 Res = ClienteExiste(CabCtr(3))
-                If Res.Type = EnumResultType.Sucesso Then
+                If Res.Type = EnumResultType.success Then
                     oDocApi.cab.Terceiro = Res.Message
                     ' This variant clears ModoDePagamento before validar. The Velvano and
                     ' Lions variants take it from field 6.
@@ -1441,7 +1441,7 @@ imprime_fim:
 
 
         Catch ex As Exception
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "Erro ao processar Cabeçalho : " & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -1468,7 +1468,7 @@ imprime_fim:
 
             CabCtr = sHeader.Split(Chr(254))
             If CabCtr.Length < 12 Then
-                Res.Type = EnumResultType.Erro
+                Res.Type = EnumResultType.error
                 Res.Message = "Erro ao processar Cabeçalho : Numero de parametros inválido"
             Else
 
@@ -1494,7 +1494,7 @@ imprime_fim:
 
 
                 Res = ClienteExiste(CabCtr(3))
-                If Res.Type = EnumResultType.Sucesso Then
+                If Res.Type = EnumResultType.success Then
                     oDocApi.cab.Terceiro = Res.Message
                     oDocApi.validar()
                 End If
@@ -1504,7 +1504,7 @@ imprime_fim:
 
 
         Catch ex As Exception
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "Erro ao processar Cabeçalho : " & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -1531,7 +1531,7 @@ imprime_fim:
 
             CabCtr = sHeader.Split(Chr(254))
             If CabCtr.Length < 12 Then
-                Res.Type = EnumResultType.Erro
+                Res.Type = EnumResultType.error
                 Res.Message = "Erro ao processar Cabeçalho : Numero de parametros inválido"
             Else
 
@@ -1557,7 +1557,7 @@ imprime_fim:
 
 
                 Res = ClienteExiste(CabCtr(3))
-                If Res.Type = EnumResultType.Sucesso Then
+                If Res.Type = EnumResultType.success Then
                     oDocApi.cab.Terceiro = Res.Message
                     oDocApi.validar()
                 End If
@@ -1567,7 +1567,7 @@ imprime_fim:
 
 
         Catch ex As Exception
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "Erro ao processar Cabeçalho : " & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -1603,7 +1603,7 @@ imprime_fim:
                     ' A short line sets Erro, but the loop goes on adding later lines. The
                     ' result stays Erro, so the caller stops before finalizing.
                     If oLinCtr.Length < 7 Then
-                        Res.Type = EnumResultType.Erro
+                        Res.Type = EnumResultType.error
                         Res.Message = "Erro ao processar Linhas : Número de parâmetros inválido"
                     Else
 
@@ -1644,7 +1644,7 @@ imprime_fim:
         Catch ex As Exception
             oApi.GenericReleaseApiObject(oLinhaApi)
             Res.Erro = ex.HResult
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Message = "Erro ao processar Linhas : " & ex.Message
             If Not IsNothing(ex.InnerException) Then
                 Res.Message = Res.Message & vbCrLf & "Inner : " & ex.InnerException.Message
@@ -1745,7 +1745,7 @@ imprime_fim:
                         Else
                             ' A missing third party sets Erro, but the method goes on and
                             ' validar still runs. The Erro is what gets returned.
-                            Res.Type = EnumResultType.Erro
+                            Res.Type = EnumResultType.error
                             Res.Message = "FornecedorGet Erro:: Fornecedor <" & Doc.DocHeader.Terceiro & "> não existe."
                         End If
 
@@ -1763,7 +1763,7 @@ imprime_fim:
                             Doc.DocHeader.DescargaLocalidade = IIf(Doc.DocHeader.DescargaLocalidade = "", oCli.Localidade, Doc.DocHeader.DescargaLocalidade)
                             Doc.DocHeader.DescargaPais = IIf(Doc.DocHeader.DescargaPais = "", oCli.Pais, Doc.DocHeader.DescargaPais)
                         Else
-                            Res.Type = EnumResultType.Erro
+                            Res.Type = EnumResultType.error
                             Res.Message = "ClienteGet Erro:: Cliente <" & Doc.DocHeader.Terceiro & "> não existe."
                         End If
 
@@ -1805,7 +1805,7 @@ imprime_fim:
             oDocApi.validar()
 
         Catch ex As Exception
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "TranslateCabContratoToCabApi Erro : " & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -1826,7 +1826,7 @@ imprime_fim:
 
     ''' <summary>
     ''' Sends Doc.DocLotes to the API. When DocLotes is Nothing, nothing is sent and the result
-    ''' is Sucesso.
+    ''' is success.
     ''' </summary>
     Private Function TranslateLotesContratoToLotesApi(ByVal oApi As SbsApi, ByVal Doc As SbsDocumentoComercial, ByRef oDocApi As Object) As SbsResult
 
@@ -1885,7 +1885,7 @@ imprime_fim:
             End If
 
         Catch ex As Exception
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "TranslateLotesContratoToLotesApi Erro : " & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -2004,7 +2004,7 @@ imprime_fim:
 
         Catch ex As Exception
             oApi.GenericReleaseApiObject(oLinhaApi)
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "TranslateLinhasContratoToLinhasApi Erro : " & ex.Message
             If Not IsNothing(ex.InnerException) Then
@@ -2040,7 +2040,7 @@ imprime_fim:
 
     ''' <summary>
     ''' Looks up the customer by CODIGO first, then by NCONTRIB. An empty value or no match
-    ''' returns Erro; a match returns Sucesso with the customer's code in Message.
+    ''' returns error; a match returns success with the customer's code in Message.
     ''' </summary>
     Private Function ClienteExiste(ByVal CodOuNif As String) As SbsResult
         Dim Res As New SbsResult
@@ -2050,7 +2050,7 @@ imprime_fim:
         Try
             'Verifica se não existe um cliente com o nome fornecido
             If CodOuNif = "" Then
-                Res.Type = EnumResultType.Erro
+                Res.Type = EnumResultType.error
                 Res.Message = "Cliente é Obrigatório."
             Else
                 'Procura Pelo codigo 
@@ -2066,7 +2066,7 @@ imprime_fim:
                         'Cliente já existe. Devolve o codigo.
                         Res.Message = DtTmpCab.Rows(0)("CODIGO")
                     Else
-                        Res.Type = EnumResultType.Erro
+                        Res.Type = EnumResultType.error
                         Res.Message = "Cliente não existe"
                     End If
 
@@ -2075,7 +2075,7 @@ imprime_fim:
 
         Catch ex As Exception
 
-            Res.Type = EnumResultType.Erro
+            Res.Type = EnumResultType.error
             Res.Erro = ex.HResult
             Res.Message = "ClienteExiste Erro:: CodOuNif " & CodOuNif & vbCrLf & ex.Message
             If Not IsNothing(ex.InnerException) Then

@@ -548,11 +548,11 @@ Public Class SbsLogger
 
         If CopyAllToHist() = True Then
             If TableClean(mLogName) = False Then
-                retval.Type = lorreTia.EnumResultType.Error
+                retval.Type = lorreTia.EnumResultType.error
                 retval.Message = "Não foi possivel limpar histórico de Logs."
             End If
         Else
-            retval.Type = lorreTia.EnumResultType.Error
+            retval.Type = lorreTia.EnumResultType.error
             retval.Message = "Não foi possivel Copiar logs para historico."
         End If
 

@@ -76,7 +76,7 @@ Public Class SbsTabelasTerceiros
                 Dim obj_result As SbsResult = CopyModoExpedicaoFromGCRowToEntity(row, modoexpedicao)
                 ' A row that fails to copy is still added, so the list always has one item per
                 ' row read.
-                If obj_result.Type <> EnumResultType.Ok Then
+                If obj_result.Type <> EnumResultType.success Then
                     modoexpedicao.Type = obj_result.Type
                     modoexpedicao.Erro = obj_result.Erro
                     modoexpedicao.Message = obj_result.Message
@@ -87,7 +87,7 @@ Public Class SbsTabelasTerceiros
             ' Appended after any rows already added, so a failure partway through returns the
             ' good rows followed by this error item.
             Dim modoexpedicao As New SbsModosExpedicao
-            modoexpedicao.Type = EnumResultType.ErrorSimple
+            modoexpedicao.Type = EnumResultType.error
             modoexpedicao.Message = "ModosExpedicaoGet Erro:: " + ex.Message
             modoexpedicao.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -102,7 +102,7 @@ Public Class SbsTabelasTerceiros
 
     ''' <summary>
     ''' Looks up one shipping mode by code. A missing code and a failed query both come back as
-    ''' an entity with Type ErrorSimple.
+    ''' an entity with Type error.
     ''' </summary>
     Public Function ModoExpedicaoGet(ByVal codigo As String) As lorreTia.SbsModosExpedicao
         Dim result As New SbsModosExpedicao
@@ -116,7 +116,7 @@ Public Class SbsTabelasTerceiros
                 ' Only the first row is used if more than one matches.
                 Dim row As DataRow = Lista.Rows(0)
                 Dim obj_result As SbsResult = CopyModoExpedicaoFromGCRowToEntity(row, result)
-                If obj_result.Type <> EnumResultType.Ok Then
+                If obj_result.Type <> EnumResultType.success Then
                     result.Type = obj_result.Type
                     result.Erro = obj_result.Erro
                     result.Message = obj_result.Message
@@ -125,11 +125,11 @@ Public Class SbsTabelasTerceiros
             Else
                 ' The not-found case is not logged, and Erro is left unset, unlike the
                 ' exception path.
-                result.Type = EnumResultType.ErrorSimple
+                result.Type = EnumResultType.error
                 result.Message = "ModoExpedicaoGet Erro:: Codigo <" + codigo + "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.ErrorSimple
+            result.Type = EnumResultType.error
             result.Message = "ModoExpedicaoGet Erro:: " + ex.Message
             result.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -151,13 +151,13 @@ Public Class SbsTabelasTerceiros
             ' Type is set to Ok before any column is read. If a column read throws, the fields
             ' copied up to that point remain filled, and the caller then overwrites Type with
             ' the error.
-            result.Type = EnumResultType.Ok
+            result.Type = EnumResultType.success
             result.Erro = 0
             result.Message = ""
             result.Codigo = SbsHlpDb.NotNull(row("CODIGO"), "")
             result.Descricao = SbsHlpDb.NotNull(row("DESCR"), "")
         Catch ex As Exception
-            res.Type = EnumResultType.ErrorSimple
+            res.Type = EnumResultType.error
             res.Message = "CopyModoExpedicaoFromGCRowToEntity Erro:: " & ex.Message
             res.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -182,7 +182,7 @@ Public Class SbsTabelasTerceiros
             For Each row As DataRow In Lista.Rows
                 Dim meiopag As New SbsMeiosPagamento
                 Dim obj_result As SbsResult = CopyMeioPagamentoFromGCRowToEntity(row, meiopag)
-                If obj_result.Type <> EnumResultType.Ok Then
+                If obj_result.Type <> EnumResultType.success Then
                     meiopag.Type = obj_result.Type
                     meiopag.Erro = obj_result.Erro
                     meiopag.Message = obj_result.Message
@@ -191,7 +191,7 @@ Public Class SbsTabelasTerceiros
             Next
         Catch ex As Exception
             Dim meiopag As New SbsMeiosPagamento
-            meiopag.Type = EnumResultType.ErrorSimple
+            meiopag.Type = EnumResultType.error
             meiopag.Message = "MeiosPagamentoGet Erro:: " + ex.Message
             meiopag.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -213,18 +213,18 @@ Public Class SbsTabelasTerceiros
             If Lista.Rows.Count > 0 Then
                 Dim row As DataRow = Lista.Rows(0)
                 Dim obj_result As SbsResult = CopyMeioPagamentoFromGCRowToEntity(row, result)
-                If obj_result.Type <> EnumResultType.Ok Then
+                If obj_result.Type <> EnumResultType.success Then
                     result.Type = obj_result.Type
                     result.Erro = obj_result.Erro
                     result.Message = obj_result.Message
                     gl_Log.WriteEntry(result.Message, SbsLogger.LogEntryType.EntryError)
                 End If
             Else
-                result.Type = EnumResultType.ErrorSimple
+                result.Type = EnumResultType.error
                 result.Message = "MeioPagamentoGet Erro:: Codigo <" + codigo + "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.ErrorSimple
+            result.Type = EnumResultType.error
             result.Message = "MeioPagamentoGet Erro:: " + ex.Message
             result.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -239,7 +239,7 @@ Public Class SbsTabelasTerceiros
     Private Function CopyMeioPagamentoFromGCRowToEntity(ByVal row As DataRow, ByVal result As SbsMeiosPagamento) As SbsResult
         Dim res As New SbsResult
         Try
-            result.Type = EnumResultType.Ok
+            result.Type = EnumResultType.success
             result.Erro = 0
             result.Message = ""
             result.Codigo = SbsHlpDb.NotNull(row("CODIGO"), "")
@@ -260,7 +260,7 @@ Public Class SbsTabelasTerceiros
             result.TipoLancamento = SbsHlpDb.NotNull(row("LANCBNC"), 2)
             result.TipoSAFT = SbsHlpDb.NotNull(row("TIPOSAFT"), 0)
         Catch ex As Exception
-            res.Type = EnumResultType.ErrorSimple
+            res.Type = EnumResultType.error
             res.Message = "CopyMeioPagamentoFromGCRowToEntity Erro:: " & ex.Message
             res.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -286,7 +286,7 @@ Public Class SbsTabelasTerceiros
             For Each row As DataRow In Lista.Rows
                 Dim morada As New SbsMoradas
                 Dim obj_result As SbsResult = CopyMoradaFromGCRowToEntity(row, morada)
-                If obj_result.Type <> EnumResultType.Ok Then
+                If obj_result.Type <> EnumResultType.success Then
                     morada.Type = obj_result.Type
                     morada.Erro = obj_result.Erro
                     morada.Message = obj_result.Message
@@ -295,7 +295,7 @@ Public Class SbsTabelasTerceiros
             Next
         Catch ex As Exception
             Dim morada As New SbsMoradas
-            morada.Type = EnumResultType.ErrorSimple
+            morada.Type = EnumResultType.error
             morada.Message = "MoradasClienteGet Erro:: " + ex.Message
             morada.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -322,18 +322,18 @@ Public Class SbsTabelasTerceiros
             If Lista.Rows.Count > 0 Then
                 Dim row As DataRow = Lista.Rows(0)
                 Dim obj_result As SbsResult = CopyMoradaFromGCRowToEntity(row, result)
-                If obj_result.Type <> EnumResultType.Ok Then
+                If obj_result.Type <> EnumResultType.success Then
                     result.Type = obj_result.Type
                     result.Erro = obj_result.Erro
                     result.Message = obj_result.Message
                     gl_Log.WriteEntry(result.Message, SbsLogger.LogEntryType.EntryError)
                 End If
             Else
-                result.Type = EnumResultType.ErrorSimple
+                result.Type = EnumResultType.error
                 result.Message = "MoradaClienteGet Erro:: Codigo Cliente <" + CodCliente + "> Codigo Morada <" + CodMorada + "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.ErrorSimple
+            result.Type = EnumResultType.error
             result.Message = "MoradaClienteGet Erro:: " + ex.Message
             result.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -358,7 +358,7 @@ Public Class SbsTabelasTerceiros
             ' inner block.
             Dim Lista As DataTable = SbsHlpDb.MoradasGenericQuery("TPTERC=2 AND TERCEIRO='" + Replace(Morada.Terceiro, "'", "''") + "' AND CDMORADA='" + Replace(Morada.CodigoMorada, "'", "''") + "' ", "")
             If Lista.Rows.Count > 0 Then
-                result.Type = EnumResultType.ErrorSimple
+                result.Type = EnumResultType.error
                 result.Message = "MoradaClienteInsert Erro:: Codigo Cliente <" + Morada.Terceiro + "> Codigo Morada <" + Morada.CodigoMorada + "> já existe."
             Else
                 Try
@@ -366,7 +366,7 @@ Public Class SbsTabelasTerceiros
                     ' and for the reads.
                     SbsHlpDb.MoradasInsert(2, Morada.Terceiro, Morada.TipoMorada, Morada.Contato, Morada.Morada, Morada.Localidade, Morada.CodPostal, Morada.Telefone, Morada.Fax, Morada.Telex, Morada.Pais, Morada.Descricao, Morada.CodigoMorada, Morada.CodigoEAN, Morada.Morada2)
                 Catch ex As Exception
-                    result.Type = EnumResultType.ErrorSimple
+                    result.Type = EnumResultType.error
                     result.Message = "MoradaClienteInsert Erro:: " & ex.Message
                     result.Erro = ex.HResult
                     If Not IsNothing(ex.InnerException) Then
@@ -378,7 +378,7 @@ Public Class SbsTabelasTerceiros
         Catch ex As Exception
             ' Uses the same message prefix as the inner catch, so the message alone does not
             ' show whether the check or the insert failed.
-            result.Type = EnumResultType.ErrorSimple
+            result.Type = EnumResultType.error
             result.Message = "MoradaClienteInsert Erro:: " & ex.Message
             result.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -405,7 +405,7 @@ Public Class SbsTabelasTerceiros
                     ' the entity points the update at a different row, not a renamed one.
                     SbsHlpDb.MoradasUpdate(2, Morada.Terceiro, Morada.TipoMorada, Morada.Contato, Morada.Morada, Morada.Localidade, Morada.CodPostal, Morada.Telefone, Morada.Fax, Morada.Telex, Morada.Pais, Morada.Descricao, Morada.CodigoMorada, Morada.CodigoEAN, Morada.Morada2)
                 Catch ex As Exception
-                    result.Type = EnumResultType.ErrorSimple
+                    result.Type = EnumResultType.error
                     result.Message = "MoradaClienteUpdate Erro:: " & ex.Message
                     result.Erro = ex.HResult
                     If Not IsNothing(ex.InnerException) Then
@@ -414,11 +414,11 @@ Public Class SbsTabelasTerceiros
                     gl_Log.WriteEntry(result.Message, SbsLogger.LogEntryType.EntryError)
                 End Try
             Else
-                result.Type = EnumResultType.ErrorSimple
+                result.Type = EnumResultType.error
                 result.Message = "MoradaClienteUpdate Erro:: Codigo Cliente <" + Morada.Terceiro + "> Codigo Morada <" + Morada.CodigoMorada + "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.ErrorSimple
+            result.Type = EnumResultType.error
             result.Message = "MoradaClienteUpdate Erro:: " & ex.Message
             result.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -431,7 +431,7 @@ Public Class SbsTabelasTerceiros
     End Function
 
     ''' <summary>
-    ''' Deletes only when the pair exists. A missing pair returns ErrorSimple without logging.
+    ''' Deletes only when the pair exists. A missing pair returns error without logging.
     ''' </summary>
     Public Function MoradaClienteDelete(ByVal CodCliente As String, ByVal CodMorada As String) As SbsResult
         Dim result As New SbsResult
@@ -444,7 +444,7 @@ Public Class SbsTabelasTerceiros
                     ' applied to the filter above.
                     SbsHlpDb.MoradasDelete(2, CodCliente, CodMorada)
                 Catch ex As Exception
-                    result.Type = EnumResultType.ErrorSimple
+                    result.Type = EnumResultType.error
                     result.Message = "MoradaClienteDelete Erro:: " & ex.Message
                     result.Erro = ex.HResult
                     If Not IsNothing(ex.InnerException) Then
@@ -453,11 +453,11 @@ Public Class SbsTabelasTerceiros
                     gl_Log.WriteEntry(result.Message, SbsLogger.LogEntryType.EntryError)
                 End Try
             Else
-                result.Type = EnumResultType.ErrorSimple
+                result.Type = EnumResultType.error
                 result.Message = "MoradaClienteDelete Erro:: Codigo Cliente <" + CodCliente + "> Codigo Morada <" + CodMorada + "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.ErrorSimple
+            result.Type = EnumResultType.error
             result.Message = "MoradaClienteDelete Erro:: " & ex.Message
             result.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -476,7 +476,7 @@ Public Class SbsTabelasTerceiros
     Private Function CopyMoradaFromGCRowToEntity(ByVal row As DataRow, ByVal result As SbsMoradas) As SbsResult
         Dim res As New SbsResult
         Try
-            result.Type = EnumResultType.Ok
+            result.Type = EnumResultType.success
             result.Erro = 0
             result.Message = ""
             result.CodigoEAN = SbsHlpDb.NotNull(row("CODEAN"), "")
@@ -499,7 +499,7 @@ Public Class SbsTabelasTerceiros
             ' the rows selected.
             result.TipoTerceiro = SbsHlpDb.NotNull(row("TPTERC"), 2)
         Catch ex As Exception
-            res.Type = EnumResultType.ErrorSimple
+            res.Type = EnumResultType.error
             res.Message = "CopyMoradaFromGCRowToEntity Erro:: " & ex.Message
             res.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -535,7 +535,7 @@ Public Class SbsTabelasTerceiros
             Next
         Catch ex As Exception
             Dim tipomorada As New SbsTipoMorada
-            tipomorada.Type = EnumResultType.ErrorSimple
+            tipomorada.Type = EnumResultType.error
             tipomorada.Message = "TiposMoradaGet Erro:: " + ex.Message
             tipomorada.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -562,11 +562,11 @@ Public Class SbsTabelasTerceiros
                 result.Codigo = SbsHlpDb.NotNull(row("CODIGO"), "")
                 result.Descricao = SbsHlpDb.NotNull(row("DESCRICA"), "")
             Else
-                result.Type = EnumResultType.ErrorSimple
+                result.Type = EnumResultType.error
                 result.Message = "TipoMoradaGet Erro:: Tipo de morada <" + Codigo + "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.ErrorSimple
+            result.Type = EnumResultType.error
             result.Message = "TipoMoradaGet Erro:: " + ex.Message
             result.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -588,13 +588,13 @@ Public Class SbsTabelasTerceiros
         Try
             Dim Lista As DataTable = SbsHlpDb.TiposMoradaGenericQuery("CODIGO='" + Replace(tipomorada.Codigo, "'", "''") + "' ", "")
             If Lista.Rows.Count > 0 Then
-                result.Type = EnumResultType.ErrorSimple
+                result.Type = EnumResultType.error
                 result.Message = "TipoMoradaInsert Erro:: Tipo de morada <" + tipomorada.Codigo + "> já existe."
             Else
                 Try
                     SbsHlpDb.TiposMoradaInsert(tipomorada.Codigo, tipomorada.Descricao)
                 Catch ex As Exception
-                    result.Type = EnumResultType.ErrorSimple
+                    result.Type = EnumResultType.error
                     result.Message = "TipoMoradaInsert Erro:: " & ex.Message
                     result.Erro = ex.HResult
                     If Not IsNothing(ex.InnerException) Then
@@ -604,7 +604,7 @@ Public Class SbsTabelasTerceiros
                 End Try
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.ErrorSimple
+            result.Type = EnumResultType.error
             result.Message = "TipoMoradaInsert Erro:: " & ex.Message
             result.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -617,7 +617,7 @@ Public Class SbsTabelasTerceiros
     End Function
 
     ''' <summary>
-    ''' Changes only the description of an existing code. A missing code returns ErrorSimple
+    ''' Changes only the description of an existing code. A missing code returns error
     ''' without logging.
     ''' </summary>
     Public Function TipoMoradaUpdate(ByVal tipomorada As SbsTipoMorada) As SbsResult
@@ -629,7 +629,7 @@ Public Class SbsTabelasTerceiros
                 Try
                     SbsHlpDb.TiposMoradaUpdate(tipomorada.Codigo, tipomorada.Descricao)
                 Catch ex As Exception
-                    result.Type = EnumResultType.ErrorSimple
+                    result.Type = EnumResultType.error
                     result.Message = "TipoMoradaUpdate Erro:: " & ex.Message
                     result.Erro = ex.HResult
                     If Not IsNothing(ex.InnerException) Then
@@ -638,11 +638,11 @@ Public Class SbsTabelasTerceiros
                     gl_Log.WriteEntry(result.Message, SbsLogger.LogEntryType.EntryError)
                 End Try
             Else
-                result.Type = EnumResultType.ErrorSimple
+                result.Type = EnumResultType.error
                 result.Message = "TipoMoradaUpdate Erro:: Tipo de morada <" + tipomorada.Codigo + "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.ErrorSimple
+            result.Type = EnumResultType.error
             result.Message = "TipoMoradaUpdate Erro:: " & ex.Message
             result.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then
@@ -667,7 +667,7 @@ Public Class SbsTabelasTerceiros
                 Try
                     SbsHlpDb.TiposMoradaDelete(Codigo)
                 Catch ex As Exception
-                    result.Type = EnumResultType.ErrorSimple
+                    result.Type = EnumResultType.error
                     result.Message = "TipoMoradaDelete Erro:: " & ex.Message
                     result.Erro = ex.HResult
                     If Not IsNothing(ex.InnerException) Then
@@ -676,11 +676,11 @@ Public Class SbsTabelasTerceiros
                     gl_Log.WriteEntry(result.Message, SbsLogger.LogEntryType.EntryError)
                 End Try
             Else
-                result.Type = EnumResultType.ErrorSimple
+                result.Type = EnumResultType.error
                 result.Message = "TipoMoradaDelete Erro:: Tipo de morada <" + Codigo + "> não existe."
             End If
         Catch ex As Exception
-            result.Type = EnumResultType.ErrorSimple
+            result.Type = EnumResultType.error
             result.Message = "TipoMoradaDelete Erro:: " & ex.Message
             result.Erro = ex.HResult
             If Not IsNothing(ex.InnerException) Then

@@ -67,7 +67,7 @@ Public Class SbsUtilities
             Next
 
         Catch ex As Exception
-            objResult.Type = EnumResultType.isError
+            objResult.Type = EnumResultType.error
             objResult.Message = "LinhasVendaCliente Erro:: " & ex.Message
             objResult.Erro = ex.HResult
 
@@ -102,7 +102,7 @@ Public Class SbsUtilities
                 objResult.Linhas.Add(LinhaEncomenda)
             Next
         Catch ex As Exception
-            objResult.Type = EnumResultType.isError
+            objResult.Type = EnumResultType.error
             objResult.Message = "LinhasEncomendasClienteArtigo Erro:: " & ex.Message
             objResult.Erro = ex.HResult
 
@@ -138,7 +138,7 @@ Public Class SbsUtilities
                 objResult.Linhas.Add(LinhaCompraArtigo)
             Next
         Catch ex As Exception
-            objResult.Type = EnumResultType.isError
+            objResult.Type = EnumResultType.error
             objResult.Message = "LinhasCompraArtigo Erro:: " & ex.Message
             objResult.Erro = ex.HResult
 
@@ -172,7 +172,7 @@ Public Class SbsUtilities
                 objResult.Linhas.Add(LinhaEncomenda)
             Next
         Catch ex As Exception
-            objResult.Type = EnumResultType.isError
+            objResult.Type = EnumResultType.error
             objResult.Message = "LinhasEncomendasFornecedorArtigo Erro:: " & ex.Message
             objResult.Erro = ex.HResult
 
@@ -200,7 +200,7 @@ Public Class SbsUtilities
             Next
         Catch ex As Exception
             Dim v As New SbsUtlPendentesClienteCarteira
-            objResult.Type = EnumResultType.isError
+            objResult.Type = EnumResultType.error
             objResult.Message = "PendentesCliente Erro:: " & ex.Message
             objResult.Erro = ex.HResult
 
@@ -231,7 +231,7 @@ Public Class SbsUtilities
                 objResult.Linhas.Add(itmExiste)
             Next
         Catch ex As Exception
-            objResult.Type = EnumResultType.isError
+            objResult.Type = EnumResultType.error
             objResult.Message = "ExistenciasNosArmazens Erro:: " & ex.Message
             objResult.Erro = ex.HResult
 
@@ -299,12 +299,12 @@ Public Class SbsUtilities
                 End If
                 objResult.Artigo.PVPComIVA = Math.Round(objResult.Artigo.PVPSemIVA * objResult.Artigo.TaxaIVA, 2)
             Else
-                objResult.Type = EnumResultType.isError
+                objResult.Type = EnumResultType.error
                 objResult.Message = "ArtigosInfo Erro:: Artigo <" & pIn.CodigoArtigo & "> não existe."
                 gl_Log.WriteEntry(objResult.Message, SbsLogger.LogEntryType.EntryError, True)
             End If
         Catch ex As Exception
-            objResult.Type = EnumResultType.isError
+            objResult.Type = EnumResultType.error
             objResult.Message = "ArtigosInfo Erro:: " & ex.Message
             objResult.Erro = ex.HResult
 
@@ -340,7 +340,7 @@ Public Class SbsUtilities
             objResult.ValTotalComIVA = Math.Round(pIn.Quantidade * pIn.PvpSemIVA * (1 - (_dCli / 100)) * (1 - (_dCLi2 / 100)) * pIn.TxIVA, 2)
 
         Catch ex As Exception
-            objResult.Type = EnumResultType.isError
+            objResult.Type = EnumResultType.error
             objResult.Message = "SimulaPreco Erro:: " & ex.Message
             objResult.Erro = ex.HResult
 
@@ -402,18 +402,18 @@ Public Class SbsUtilities
             If dt.Rows.Count > 0 Then
                 Dim row As DataRow = dt.Rows(0)
                 Dim r As SbsResult = CopyClienteFromGCRowToEntity(row, objResult.Cliente)
-                If r.Type <> EnumResultType.isSucess Then
-                    objResult.Type = EnumResultType.isError
+                If r.Type <> EnumResultType.success Then
+                    objResult.Type = EnumResultType.error
                     objResult.Erro = r.Erro
                     objResult.Message = "Cliente Erro:: Cliente <" & pIn.CodCliente & "> erro na leitura." & vbCrLf & r.Message
                 End If
             Else
-                objResult.Type = EnumResultType.isError
+                objResult.Type = EnumResultType.error
                 objResult.Message = "Cliente Erro:: Cliente <" & pIn.CodCliente & "> não existe."
                 gl_Log.WriteEntry(objResult.Message, SbsLogger.LogEntryType.EntryError, True)
             End If
         Catch ex As Exception
-            objResult.Type = EnumResultType.isError
+            objResult.Type = EnumResultType.error
             objResult.Message = "Cliente Erro:: " & ex.Message
             objResult.Erro = ex.HResult
 
@@ -464,7 +464,7 @@ Public Class SbsUtilities
             Cli.ZonaGeograficaDescr = CStr(SbsHlpDb.NotNull(row("ZONAGEOGRAFICADESCR"), ""))
 
         Catch ex As Exception
-            objResult.Type = EnumResultType.isError
+            objResult.Type = EnumResultType.error
             objResult.Erro = ex.HResult
             objResult.Message = "CopyClienteFromGCRowToEntity Erro:: " & ex.Message
 

@@ -354,15 +354,12 @@ Public Class ParkingApi
     ''' </summary>
     Function ArtigoPvpParaClienteGet(Artigo As String, Cliente As String) As Double Implements IParkingApi.ArtigoPvpParaClienteGet
         Dim pvp As Double = 0
-        Dim result As SbsResult = Nothing
         Try
             pvp = conArt.ArtigoPvpParaClienteGet(Artigo, Cliente)
         Catch ex As Exception
-            result = New SbsResult()
-            result.Type = EnumResultType.error
-            result.Message = "ArtigoPvpParaClienteGet Erro:: " & ex.Message
-            If Not IsNothing(ex.InnerException) Then result.Message &= vbCrLf & ex.InnerException.Message
-            Throw New ServiceModel.FaultException(result.Message)
+            Dim message As String = "ArtigoPvpParaClienteGet Erro:: " & ex.Message
+            If Not IsNothing(ex.InnerException) Then message &= vbCrLf & ex.InnerException.Message
+            Throw New ServiceModel.FaultException(message)
         End Try
         Return pvp
     End Function
@@ -425,9 +422,7 @@ Public Class ParkingApi
 
 #Region "IDocumentos"
     Function DocumentoGet(Codigo As String, Numero As Integer, Serie As String, Ano As Integer) As SbsDocumentoComercial Implements IParkingApi.DocumentoGet
-        ' This placeholder is always replaced, either by the connector's result or by the error
-        ' object.
-        Dim doc As SbsDocumentoComercial = New SbsDocumentoComercial()
+        Dim doc As SbsDocumentoComercial = Nothing
         Try
             doc = conDoc.DocumentoGet(Codigo, Numero, Serie, Ano)
         Catch ex As Exception
@@ -460,7 +455,7 @@ Public Class ParkingApi
     ''' Header and Linhas go to the connector as raw strings; no parsing or validation happens here.
     ''' </summary>
     Function DocumentoInsertEx(Header As String, Linhas As String) As SbsResult Implements IParkingApi.DocumentoInsertEx
-        Dim res As SbsResult = New SbsResult()
+        Dim res As SbsResult = Nothing
         Try
             res = conDoc.DocumentoInsertEx(Header, Linhas)
         Catch ex As Exception

@@ -2,7 +2,7 @@ Imports System.Text
 
 Imports System.Runtime.CompilerServices
 
-Imports garvaRen2022S
+Imports velvovoKernel2022S
 
 
 Imports lorreTia

@@ -120,7 +120,7 @@ Public Class SbsApi
             If disposing Then
                 Me.Terminar()
             Else
-                'Dispose unrahaged here
+                'Dispose unmanaged here
             End If
         End If
         Me.disposed = True
@@ -520,7 +520,6 @@ Public Class SbsApi
         Dim iResult As New lorreTia.SbsResult
         Dim jDoc As Object = Nothing
         Dim lRes As Long = 0
-        Dim lProtegido As Boolean = False
 
         ClearResult()
         Try
@@ -558,7 +557,6 @@ Public Class SbsApi
     Public Function DocComercialFinalizar(ByRef oDoc As Object, ByVal iOrigem As Integer, ByVal bCriar As Boolean, ByVal bFinalizar As Boolean) As lorreTia.SbsResult
         Dim iResult As New lorreTia.SbsResult
         Dim lRes As Long
-        Dim JFinalizar As Object = Nothing
         Dim sTipoDoc As String = ""
         Dim lNumeroDoc As Long = 0
         Dim sSerieDoc As String = ""
@@ -682,10 +680,8 @@ Public Class SbsApi
     ' -----------------------------------------------------------------------------------------------------------------------------
     Public Function GenericCreateApiObject(ByVal sObjectName As String) As Object
         Dim oResult As Object = Nothing
-        Dim sObjName As String
         Dim sTypeObj As String
         Dim sApiName As String = String.Empty
-        Dim sversao As String
         Dim nIPos As Integer
 
         ' This resets the shared mResult, so every caller that allocates through here loses
@@ -698,7 +694,6 @@ Public Class SbsApi
         If (nIPos > 0) Then
             Try
                 sTypeObj = Mid(sObjectName, nIPos + 1)
-                sObjName = Left(sObjectName, nIPos - 1)
                 Select Case mVersao
                     Case VersoesGestaoEmpresarial.GE_BUSINESS
                         sApiName = cSageAPINameV2016

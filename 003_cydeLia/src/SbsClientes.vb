@@ -142,7 +142,6 @@ Public Class SbsClientes
             Dim soma As Double = 0
             Dim deb As Double = 0
             Dim cre As Double = 0
-            Dim numAnterior As Integer = 0
             Dim idSaldoAnterior = Guid.NewGuid.ToString()
 
             idSaldoAnterior = gl_Settings.ApiUser & idSaldoAnterior

@@ -239,15 +239,15 @@ Public Class SbsDocumentos
             End If
 
             If oResp.Type = EnumResultType.success Then
-                Dim nCopia As Integer = 0
-                ' nCopia is 3 for a certified document type and 1 otherwise. It is passed as
-                ' the second argument to DocComercialFinalizar.
+                Dim nOrigem As Integer = 0
+                ' nOrigem is Preparacao for a certified document type and NaoAplicavel
+                ' otherwise. It is passed as the second argument to DocComercialFinalizar.
                 If oDocApi.IsDocumentoCertificacao Then
-                    nCopia = 3
+                    nOrigem = SbsApi.NextOrigemDocumento.Preparacao
                 Else
-                    nCopia = 1
+                    nOrigem = SbsApi.NextOrigemDocumento.NaoAplicavel
                 End If
-                Resp = oApi.DocComercialFinalizar(oDocApi, nCopia, True, gl_Settings.DocEncFinaliza)
+                Resp = oApi.DocComercialFinalizar(oDocApi, nOrigem, True, gl_Settings.DocEncFinaliza)
                 If Resp.Type = EnumResultType.success Then
                     ' On success Message holds the stored key as "tipo|serie|numero|ano", read
                     ' back from the API object after finalizing. Callers split it on "|".
@@ -331,13 +331,13 @@ Public Class SbsDocumentos
             End If
 
             If oResp.Type = EnumResultType.success Then
-                Dim nCopia As Integer = 0
+                Dim nOrigem As Integer = 0
                 If oDocApi.IsDocumentoCertificacao Then
-                    nCopia = 3
+                    nOrigem = SbsApi.NextOrigemDocumento.Preparacao
                 Else
-                    nCopia = 1
+                    nOrigem = SbsApi.NextOrigemDocumento.NaoAplicavel
                 End If
-                Resp = oApi.DocComercialFinalizar(oDocApi, nCopia, True, gl_Settings.DocEncFinaliza)
+                Resp = oApi.DocComercialFinalizar(oDocApi, nOrigem, True, gl_Settings.DocEncFinaliza)
                 If Resp.Type = EnumResultType.success Then
                     oResp.Message = oDocApi.cab.TipoDocumento & "|" & oDocApi.cab.Serie & "|" & oDocApi.cab.NossoNoDocumento & "|" & oDocApi.cab.Ano
                     oResp.Type = EnumResultType.success
@@ -417,13 +417,13 @@ Public Class SbsDocumentos
             End If
 
             If oResp.Type = EnumResultType.success Then
-                Dim nCopia As Integer = 0
+                Dim nOrigem As Integer = 0
                 If oDocApi.IsDocumentoCertificacao Then
-                    nCopia = 3
+                    nOrigem = SbsApi.NextOrigemDocumento.Preparacao
                 Else
-                    nCopia = 1
+                    nOrigem = SbsApi.NextOrigemDocumento.NaoAplicavel
                 End If
-                Resp = oApi.DocComercialFinalizar(oDocApi, nCopia, True, gl_Settings.DocEncFinaliza)
+                Resp = oApi.DocComercialFinalizar(oDocApi, nOrigem, True, gl_Settings.DocEncFinaliza)
                 If Resp.Type = EnumResultType.success Then
                     oResp.Message = oDocApi.cab.TipoDocumento & "|" & oDocApi.cab.Serie & "|" & oDocApi.cab.NossoNoDocumento & "|" & oDocApi.cab.Ano
                     oResp.Type = EnumResultType.success
@@ -615,7 +615,6 @@ Public Class SbsDocumentos
         Dim oDocApi As Object = Nothing    'Objecto BDES IApidocIComCabecDoc
         Dim oApiResp As SbsResult = Nothing
         Dim oApi As New SbsApi(gl_Settings.ApiPercursoLog, gl_Settings.AppVersao)
-        Dim nPrint As Integer = 0
         Dim szId As String = Guid.NewGuid.ToString
         szId = IIf(szId.Length > 30, szId.Substring(0, 30), szId)
         gl_Log.WriteEntry("DocumentoInsert INI" & szId & ": Versao " & gl_Settings.AppVersao, SbsLogger.LogEntryType.EntryInformation, (gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug))
@@ -691,15 +690,15 @@ Public Class SbsDocumentos
             End If
 
             If oResp.Type = EnumResultType.success Then
-                Dim nCopia As Integer = 0
+                Dim nOrigem As Integer = 0
                 If oDocApi.IsDocumentoCertificacao Then
-                    nCopia = 3
+                    nOrigem = SbsApi.NextOrigemDocumento.Preparacao
                 Else
-                    nCopia = 1
+                    nOrigem = SbsApi.NextOrigemDocumento.NaoAplicavel
                 End If
-                ' nCopia is 3 for a certified document type and 1 otherwise. DocEncFinaliza
-                ' comes from the settings.
-                oApiResp = oApi.DocComercialFinalizar(oDocApi, nCopia, True, gl_Settings.DocEncFinaliza)
+                ' nOrigem is Preparacao for a certified document type and NaoAplicavel
+                ' otherwise. DocEncFinaliza comes from the settings.
+                oApiResp = oApi.DocComercialFinalizar(oDocApi, nOrigem, True, gl_Settings.DocEncFinaliza)
                 oResp.Type = oApiResp.Type
                 oResp.Message = oApiResp.Message
                 oResp.Erro = oApiResp.Erro
@@ -1043,12 +1042,10 @@ Public Class SbsDocumentos
             Dim rXkernel As SbsResult = Me.DocumentoPrintPdf(Tipo, Serie, Numero, Ano, ficheiroDestino)
             If rXkernel.Type = EnumResultType.success Then
                 Dim parts() As String
-                Dim fich As String
 
                 ' The name is the text after the last backslash. For example,
                 ' "...\X-A-15-2020.PDF" gives "X-A-15-2020.PDF".
                 parts = ficheiroDestino.Split("\")
-                fich = parts(parts.Length - 1)
 
 
                 Res.Name = parts(parts.Length - 1)
@@ -1239,7 +1236,6 @@ imprime_fim:
         ' Copies the API header into Doc.DocHeader, from API to contract. Doc.DocHeader must
         ' already exist.
         Dim Res As New SbsResult
-        Dim tmp_Numero As Integer
 
         gl_Log.WriteEntry("TranslateCabApiToCabContrato Inicio ", SbsLogger.LogEntryType.EntryInformation, (gl_Settings.LogTipo = WsSettings.EnumTipoLog.EmDebug))
 
@@ -1277,8 +1273,7 @@ imprime_fim:
                 .DocHeader.TotalIVA = oDocApi.Cab.TotalIva
                 .DocHeader.TotalMercadoria = oDocApi.Cab.TotalMercadoria
                 .DocHeader.TotalOutros = oDocApi.Cab.TotalOutros
-                tmp_Numero = oDocApi.Cab.Convertido
-                .DocHeader.Convertido = IIf(tmp_Numero = -1, True, False)
+                .DocHeader.Convertido = IIf(oDocApi.Cab.Convertido = -1, True, False)
                 .DocHeader.ModoExpedicao = oDocApi.cab.ModoExpedicao
                 .DocHeader.ModoPagamento = oDocApi.cab.ModoDePagamento
                 .DocHeader.OndeEnviarDoc = oDocApi.cab.OndeEnviarDoc

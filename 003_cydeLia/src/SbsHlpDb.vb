@@ -120,7 +120,7 @@ Public Class SbsHlpDb
 
 #Region "INSERT VALIDACAO UTILIZADOR"
     Public Shared Sub UserValidationInsert(guid As String)
-        Dim dt As New DataTable, queryString As String = String.Empty
+        Dim queryString As String = String.Empty
         queryString += "INSERT INTO  [velvovo_SysCustomerValidation] "
         queryString += "             ([Guid], [DataOperacao]) "
         queryString += "       VALUES(  @guid "

@@ -561,7 +561,7 @@ Public Class SbsLogger
 
     Private Function TableExists(tablename As String) As Boolean
         Dim retval As Boolean = False
-        Dim kol As DataTable = Nothing
+        Dim tables As DataTable = Nothing
         ' The "Tables" schema restrictions are catalog, owner, table name and table type. Only
         ' the name is filtered, so a table with that name under any owner counts.
         Dim restrictions(3) As String
@@ -570,15 +570,15 @@ Public Class SbsLogger
             Using con As New SqlClient.SqlConnection(mConnstr)
                 con.Open()
                 restrictions(2) = tablename
-                kol = con.GetSchema("Tables", restrictions)
+                tables = con.GetSchema("Tables", restrictions)
 
-                If kol.Rows.Count = 0 Then
+                If tables.Rows.Count = 0 Then
                     retval = False
                 Else
                     retval = True
                 End If
                 con.Close()
-                kol.Dispose()
+                tables.Dispose()
             End Using
         Catch ex As Exception
             'nada a fazer...

@@ -199,7 +199,6 @@ Public Class SbsUtilities
                 objResult.Linhas.Add(InfoCarteira)
             Next
         Catch ex As Exception
-            Dim v As New SbsUtlPendentesClienteCarteira
             objResult.Type = EnumResultType.error
             objResult.Message = "PendentesCliente Erro:: " & ex.Message
             objResult.Erro = ex.HResult

@@ -97,7 +97,7 @@ Public Class SbsDocumentos
         Try
 
             ' The semaphore is taken before Inicializar. When it cannot be taken, Type becomes
-            ' Erro and every later step is skipped, but the Finally block still runs.
+            ' error and every later step is skipped, but the Finally block still runs.
             If oApi.Semaforo_SetRed = False Then
                 oResp.Type = EnumResultType.error
                 oResp.Message = "DocumentoGet Erro : " & szId & ":  Não foi possivel bloquear semaforo."
@@ -159,7 +159,7 @@ Public Class SbsDocumentos
             oApi.GenericReleaseApiObject(oCab)
             oApi.Terminar()
             ' SetGreen runs even when SetRed failed. If the release fails, the result becomes
-            ' Erro and Message is replaced, even after a successful read.
+            ' error and Message is replaced, even after a successful read.
             If oApi.Semaforo_SetGreen = False Then
                 oResp.Type = EnumResultType.error
                 oResp.Message = "DocumentoGet Erro : " & szId & ":  Não foi possivel desbloquear semaforo."
@@ -506,8 +506,8 @@ Public Class SbsDocumentos
 
 
         ' Adds the line only to the in-memory document; nothing reaches the ERP until
-        ' DocumentoInsert. A null Doc or line returns Erro and changes nothing. DocLines must
-        ' already exist, otherwise the exception is caught and returned as Erro.
+        ' DocumentoInsert. A null Doc or line returns error and changes nothing. DocLines must
+        ' already exist, otherwise the exception is caught and returned as error.
         Dim oResp As New SbsResult
 
 
@@ -622,7 +622,7 @@ Public Class SbsDocumentos
 
         Try
 
-            ' A null Doc marks Erro, but the semaphore is still taken here and released in
+            ' A null Doc marks error, but the semaphore is still taken here and released in
             ' Finally.
             If IsNothing(Doc) Then
                 oResp.Type = EnumResultType.error
@@ -758,7 +758,7 @@ Public Class SbsDocumentos
         Finally
             oApi.GenericReleaseApiObject(oDocApi)
             oApi.Terminar()
-            ' SetGreen runs even when SetRed failed. If it fails, the result becomes Erro and
+            ' SetGreen runs even when SetRed failed. If it fails, the result becomes error and
             ' Message is replaced, even after a successful insert.
             If oApi.Semaforo_SetGreen = False Then
                 oResp.Type = EnumResultType.error
@@ -1038,7 +1038,7 @@ Public Class SbsDocumentos
 
             ' Numero (Long) and Ano (Short) are converted to Integer. A Numero above
             ' Integer.MaxValue raises OverflowException, which is caught below and returned as
-            ' Erro.
+            ' error.
             Dim rXkernel As SbsResult = Me.DocumentoPrintPdf(Tipo, Serie, Numero, Ano, ficheiroDestino)
             If rXkernel.Type = EnumResultType.success Then
                 Dim parts() As String
@@ -1420,7 +1420,7 @@ imprime_fim:
                 oDocApi.cab.Serie = IIf(CabCtr(1) <> "", CabCtr(1), gl_Settings.DocEncSerie)
                 oDocApi.cab.Sector = IIf(CabCtr(2) <> "", CabCtr(2).ToUpper, gl_Settings.DocEncSector)
 
-                ' The customer must exist. When it does not, the Erro result from
+                ' The customer must exist. When it does not, the error result from
                 ' ClienteExiste is returned; Terceiro is not set and validar is not called.
                 Res = ClienteExiste(CabCtr(3))
                 If Res.Type = EnumResultType.success Then
@@ -1595,8 +1595,8 @@ imprime_fim:
                     oLinCtr = arrLinhas(iCtrLinha).Split(Chr(254))
 
 
-                    ' A short line sets Erro, but the loop goes on adding later lines. The
-                    ' result stays Erro, so the caller stops before finalizing.
+                    ' A short line sets error, but the loop goes on adding later lines. The
+                    ' result stays error, so the caller stops before finalizing.
                     If oLinCtr.Length < 7 Then
                         Res.Type = EnumResultType.error
                         Res.Message = "Erro ao processar Linhas : Número de parâmetros inválido"
@@ -1738,8 +1738,8 @@ imprime_fim:
                             Doc.DocHeader.DescargaLocalidade = IIf(Doc.DocHeader.DescargaLocalidade = "", oForn.Localidade, Doc.DocHeader.DescargaLocalidade)
                             Doc.DocHeader.DescargaPais = IIf(Doc.DocHeader.DescargaPais = "", oForn.Pais, Doc.DocHeader.DescargaPais)
                         Else
-                            ' A missing third party sets Erro, but the method goes on and
-                            ' validar still runs. The Erro is what gets returned.
+                            ' A missing third party sets error, but the method goes on and
+                            ' validar still runs. The error is what gets returned.
                             Res.Type = EnumResultType.error
                             Res.Message = "FornecedorGet Erro:: Fornecedor <" & Doc.DocHeader.Terceiro & "> não existe."
                         End If

@@ -143,12 +143,12 @@ Public Class SbsTabelasTerceiros
 
     ''' <summary>
     ''' Fills the given entity in place and returns a separate SbsResult. Callers copy its Type,
-    ''' Erro and Message onto the entity when it is not Ok.
+    ''' Erro and Message onto the entity when it is not success.
     ''' </summary>
     Private Function CopyModoExpedicaoFromGCRowToEntity(ByVal row As DataRow, ByVal result As SbsModosExpedicao) As SbsResult
         Dim res As New SbsResult
         Try
-            ' Type is set to Ok before any column is read. If a column read throws, the fields
+            ' Type is set to success before any column is read. If a column read throws, the fields
             ' copied up to that point remain filled, and the caller then overwrites Type with
             ' the error.
             result.Type = EnumResultType.success
@@ -164,7 +164,7 @@ Public Class SbsTabelasTerceiros
                 res.Message = res.Message + vbCrLf + ex.InnerException.Message
             End If
         End Try
-        ' res is never touched on success, so callers rely on a new SbsResult reading as Ok.
+        ' res is never touched on success, so callers rely on a new SbsResult reading as success.
         ' Otherwise every copied row would be flagged as an error. Insert, Update and Delete
         ' rely on this too.
         Return res
@@ -347,7 +347,7 @@ Public Class SbsTabelasTerceiros
 
     ''' <summary>
     ''' Refuses to insert when the TERCEIRO/CDMORADA pair already exists. Returns an SbsResult
-    ''' that stays Ok when the insert call does not throw.
+    ''' that stays success when the insert call does not throw.
     ''' </summary>
     Public Function MoradaClienteInsert(ByVal Morada As SbsMoradas) As SbsResult
         Dim result As New SbsResult

@@ -330,13 +330,13 @@ Public Class SbsUtilities
             Else
             End If
 
-            Dim _dCli As Double = CalcularDescontoComposto(pIn.Desconto)
-            Dim _dCLi2 As Double = CalcularDescontoComposto(DescontoCliente)
+            Dim _dDesconto As Double = CalcularDescontoComposto(pIn.Desconto)
+            Dim _dCliente As Double = CalcularDescontoComposto(DescontoCliente)
 
-            objResult.ValTotalSemIVA = Math.Round(pIn.Quantidade * pIn.PvpSemIVA * (1 - (_dCli / 100)) * (1 - (_dCLi2 / 100)), 2)
-            objResult.PrcUnitSemIVA = Math.Round(pIn.PvpSemIVA * (1 - (_dCli / 100)) * (1 - (_dCLi2 / 100)), 2)
-            objResult.PrcUnitComIVA = Math.Round((pIn.PvpSemIVA * (1 - (_dCli / 100)) * (1 - (_dCLi2 / 100))) * pIn.TxIVA, 2)
-            objResult.ValTotalComIVA = Math.Round(pIn.Quantidade * pIn.PvpSemIVA * (1 - (_dCli / 100)) * (1 - (_dCLi2 / 100)) * pIn.TxIVA, 2)
+            objResult.ValTotalSemIVA = Math.Round(pIn.Quantidade * pIn.PvpSemIVA * (1 - (_dDesconto / 100)) * (1 - (_dCliente / 100)), 2)
+            objResult.PrcUnitSemIVA = Math.Round(pIn.PvpSemIVA * (1 - (_dDesconto / 100)) * (1 - (_dCliente / 100)), 2)
+            objResult.PrcUnitComIVA = Math.Round((pIn.PvpSemIVA * (1 - (_dDesconto / 100)) * (1 - (_dCliente / 100))) * pIn.TxIVA, 2)
+            objResult.ValTotalComIVA = Math.Round(pIn.Quantidade * pIn.PvpSemIVA * (1 - (_dDesconto / 100)) * (1 - (_dCliente / 100)) * pIn.TxIVA, 2)
 
         Catch ex As Exception
             objResult.Type = EnumResultType.error
@@ -375,7 +375,7 @@ Public Class SbsUtilities
                 resultado = 0
                 s = Split(texto, "+")
                 For i = 0 To UBound(s)
-                    If s(i) = "" Then s(i) = CStr(0)
+                    If s(i) = "" Then s(i) = "0"
                     resultado = Double.Parse(s(i), Globalization.CultureInfo.InvariantCulture)
                     resultado = resultado / 100
                     resultado = _dDesc * resultado

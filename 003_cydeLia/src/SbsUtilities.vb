@@ -360,7 +360,7 @@ Public Class SbsUtilities
         Dim s() As String
         Try
             resultado = 0.0
-            If texto.Length > 0 Then
+            If Len(texto) > 0 Then
                 texto = Replace(texto, ",", ".")
                 For i = 1 To Len(texto)
                     If InStr("0123456789.,+", Mid(texto, i, 1)) = 0 Then

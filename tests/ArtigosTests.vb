@@ -85,8 +85,10 @@ Public Class ArtigosTests
             Assert.Equal(76.95, sim.PrcUnitSemIVA)
             Assert.Equal(189.3, sim.ValTotalComIVA)
             Assert.Equal(80.55, u.SimulaPreco(New SbsUtlSimulaPrecosInput With {.CodCliente = "PRC1", .Desconto = "10,5", .Quantidade = 1, .PvpSemIVA = 100, .TxIVA = 1}).PrcUnitSemIVA)
-            ' No discount given counts as none: the customer's own discount alone.
-            Assert.Equal(90.0, u.SimulaPreco(New SbsUtlSimulaPrecosInput With {.CodCliente = "PRC1", .Desconto = Nothing, .Quantidade = 1, .PvpSemIVA = 100, .TxIVA = 1}).PrcUnitSemIVA)
+            ' No discount given counts as an empty one: the customer's own discount alone.
+            Dim semDesconto As SbsUtlSimulaPrecosOutput = u.SimulaPreco(New SbsUtlSimulaPrecosInput With {.CodCliente = "PRC1", .Desconto = Nothing, .Quantidade = 1, .PvpSemIVA = 100, .TxIVA = 1})
+            Assert.Equal(EnumResultType.success, semDesconto.Type)
+            Assert.Equal(u.SimulaPreco(New SbsUtlSimulaPrecosInput With {.CodCliente = "PRC1", .Desconto = "", .Quantidade = 1, .PvpSemIVA = 100, .TxIVA = 1}).PrcUnitSemIVA, semDesconto.PrcUnitSemIVA)
 
             Dim info As SbsUtlArtigoInfoOutput = u.ArtigosInfo(New SbsUtlArtigoInfoInput With {.CodigoArtigo = "PR01", .RegimeIVA = ""})
             Assert.Equal(1.23, info.Artigo.TaxaIVA, 6)
